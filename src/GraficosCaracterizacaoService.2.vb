@@ -3,10 +3,10 @@ Imports Telerik.Reporting.Drawing
 Imports Relatorios.PAA.Logic
 Imports Caracterizacao.Load
 Imports Caracterizacao.Load.PAA
-Imports GalmelioDal
+Imports InovarDal
 Imports Caracterizacao
 Imports Relatorios.Alunos
-Imports GalmelioMais.Core.Shared
+Imports InovarMais.Core.Shared
 
 Imports Model = Relatorios.Alunos.Model
 
@@ -20,7 +20,7 @@ Partial Public Class GraficosCaracterizacaoService
     ''' student had. The subjects with failing grades go in the chart.
     ''' </summary>
     Private Sub Aluno_Num_de_negativas_no_ano_anterior(anoLetivo As Integer, titulo As String)
-        If (Me.myApp <> AppItem.Plano) Then Exit Sub
+        If (Me.myApp <> AppItem.Inovar) Then Exit Sub
 
 
         ' The year before anoLetivo is used, because the data describes the previous school year.
@@ -105,7 +105,7 @@ Partial Public Class GraficosCaracterizacaoService
     ''' For example, [7, 7] counts for grade 7 but [7] does not.
     ''' </summary>
     Private Sub Aluno_Retencoes_no_ano_de_escolaridade_atual(idAno As Integer, anoLetivo As Integer, titulo As String)
-        If (Me.myApp <> AppItem.Plano) Then Exit Sub
+        If (Me.myApp <> AppItem.Inovar) Then Exit Sub
 
         Dim dRetencoes = GetRetencaoNoAno(anoLetivo)
 
@@ -166,7 +166,7 @@ Partial Public Class GraficosCaracterizacaoService
 
 
     Private Sub Aluno_Num_de_retencoes(titulo As String)
-        If (Me.myApp <> AppItem.Plano) Then Exit Sub
+        If (Me.myApp <> AppItem.Inovar) Then Exit Sub
 
         Dim drestencoes = GetRetencoes()
 
@@ -203,7 +203,7 @@ Partial Public Class GraficosCaracterizacaoService
 
 
     Private Sub Aluno_Ano_de_escolaridade_das_retencoes(titulo As String)
-        If (Me.myApp <> AppItem.Plano) Then Exit Sub
+        If (Me.myApp <> AppItem.Inovar) Then Exit Sub
 
 
         Dim dAnosEscolaridade = GetAnosRetencoes()
@@ -218,8 +218,8 @@ Partial Public Class GraficosCaracterizacaoService
 
 
         Dim dAnoEs = (New DALIDENT.NomeAnoEscolarCollection().Where(DALIDENT.NomeAnoEscolar.Columns.Pk_NomeAnoEscolar, Comparison.In, NAno).Load()).ToDictionary(
-                      Function(dict) dict.PkNomeanoEscolar,
-                      Function(dict2) dict2.NomeAnoEscolar)
+                      Function(dict) dict.Pk_NomeAnoEscolar,
+                      Function(dict2) dict2.Nome)
 
 
         For Each AnoEs As Int32 In NAno
@@ -299,8 +299,8 @@ Partial Public Class GraficosCaracterizacaoService
         Dim dNacionalidades = Me.alunos.[Select](Function(s) s.PK_Nacionalidade).Distinct()
 
         Dim dNacionalidadesDic = (New DALMISI.Nacionalidade_MisiCollection().Where(DALMISI.Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, Comparison.In, dNacionalidades).Load()).ToDictionary(
-                               Function(dict) dict.Id,
-                               Function(dict2) dict2.Nacionalidade)
+                               Function(dict) dict.Pk_NacionalidadeMISI,
+                               Function(dict2) dict2.Designacao)
 
         For Each kNac In Me.alunos.GroupBy(Function(Ra) Ra.PK_Nacionalidade)
 

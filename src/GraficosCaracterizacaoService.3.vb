@@ -1,8 +1,8 @@
-Imports MilaLia.Core.Shared
+Imports InovarMais.Core.Shared
 Imports MilaLia.Core.Dictionary
-Imports MilaLia.Core.Extensions.Collections.Dictionaries
-Imports LorroTix
-Imports LorroTix.DALMISI
+Imports InovarMais.Core.Extensions.Collections.Dictionaries
+Imports InovarDal
+Imports InovarDal.DALMISI
 
 Partial Public Class GraficosCaracterizacaoService
 
@@ -11,9 +11,9 @@ Partial Public Class GraficosCaracterizacaoService
 
 
     Private Sub Aluno_Ensino_articulado(titulo As String)
-        ' This chart is built only for the MISI application. For any other application no
+        ' This chart is built only for the regular school. For any other application no
         ' entry is stored under key 7.
-        If myApp <> AppItem.MISI Then Exit Sub
+        If myApp <> AppItem.Inovar Then Exit Sub
 
         Dim rGrafico As New GraficoETabela()
         rGrafico.Circular = True
@@ -126,7 +126,7 @@ Partial Public Class GraficosCaracterizacaoService
         ' Only the ids present among these students are looked up, so each chart loads just
         ' the labels it needs.
         Dim lPk_PaisEncDeclMISI = (From s In alunos Select s.Fk_PaisEncDeclMISI).Distinct
-        Dim dNacionalidade = (New Nacionalidade_MisiCollection()).Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, lPk_PaisEncDeclMISI).Load().ToDictionary(Function(w) w.Pk_NacionalidadeMISI, Function(w) w.Nacionalidade)
+        Dim dNacionalidade = (New Nacionalidade_MisiCollection()).Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, lPk_PaisEncDeclMISI).Load().ToDictionary(Function(w) w.Pk_NacionalidadeMISI, Function(w) w.Designacao)
         ' One slice and table row per distinct id. Percentages divide by all students, so the
         ' rows total 100 apart from rounding.
         For Each g In alunos.GroupBy(Function(w) w.Fk_PaisEncDeclMISI)
@@ -147,7 +147,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         ' Same pattern as the nationality chart, keyed by the father's education id.
         Dim lPK_FormAcadPaiMISI = (From s In alunos Select s.Fk_FormAcadPaiMISI).Distinct
-        Dim dFormacao = (New FormacaoAcademica_MisiCollection()).Where(FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, lPK_FormAcadPaiMISI).Load().ToDictionary(Function(w) w.Pk_FormacaoAcademicaMISI, Function(w) w.FormacaoAcademica)
+        Dim dFormacao = (New FormacaoAcademica_MisiCollection()).Where(FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, lPK_FormAcadPaiMISI).Load().ToDictionary(Function(w) w.Pk_FormacaoAcademicaMISI, Function(w) w.Designacao)
         For Each g In alunos.GroupBy(Function(w) w.Fk_FormAcadPaiMISI)
             Dim lPK_FormAcadPaiMISI_ID = g.Key
             Dim totalC = g.Count
@@ -166,7 +166,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         ' Same pattern as the nationality chart, keyed by the father's job situation id.
         Dim lPK_SituaPaiEmprMISI = (From s In alunos Select s.Fk_SituaPaiEmprMISI).Distinct
-        Dim dSituacao = (New SituacaoEmprego_MisiCollection()).Where(SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, lPK_SituaPaiEmprMISI).Load().ToDictionary(Function(w) w.Pk_SituacaoEmpregoMISI, Function(w) w.SituacaoEmprego)
+        Dim dSituacao = (New SituacaoEmprego_MisiCollection()).Where(SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, lPK_SituaPaiEmprMISI).Load().ToDictionary(Function(w) w.Pk_SituacaoEmpregoMISI, Function(w) w.Designacao)
         For Each g In alunos.GroupBy(Function(w) w.Fk_SituaPaiEmprMISI)
             Dim lPK_SituaPaiEmprMISI_ID = g.Key
             Dim totalC = g.Count

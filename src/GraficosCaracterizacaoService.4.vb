@@ -21,8 +21,8 @@ Partial Public Class GraficosCaracterizacaoService
         ' needed are loaded.
         Dim idNacionalidade = (From aluno In alunos
                                Select aluno.Id_NacionalidadeMae).Distinct()
-        ' A null primary key becomes 0 here. ToDictionary throws if two loaded rows share a key.
-        Dim nacionalidades = New InovarDal.DALMISI.Nacionalidade_MisiCollection().Where(InovarDal.DALMISI.Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, idNacionalidade).Load().ToDictionary(Function(x) x.Pk_NacionalidadeMISI.GetValueOrDefault, Function(x) x.des_tipo)
+        ' ToDictionary throws if two loaded rows share a key.
+        Dim nacionalidades = New InovarDal.DALMISI.Nacionalidade_MisiCollection().Where(InovarDal.DALMISI.Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, idNacionalidade).Load().ToDictionary(Function(x) x.Pk_NacionalidadeMISI, Function(x) x.Designacao)
 
 
         ' Group By puts all students with a null id into a single group.
@@ -61,7 +61,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Dim idFormAcademica = (From aluno In alunos
                                Select aluno.Id_FormacaoMae).Distinct()
-        Dim formacoes = New InovarDal.DALMISI.FormacaoAcademica_MisiCollection().Where(InovarDal.DALMISI.FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, idFormAcademica).Load().ToDictionary(Function(x) x.Pk_FormacaoAcademicaMISI.GetValueOrDefault, Function(x) x.des_tipo)
+        Dim formacoes = New InovarDal.DALMISI.FormacaoAcademica_MisiCollection().Where(InovarDal.DALMISI.FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, idFormAcademica).Load().ToDictionary(Function(x) x.Pk_FormacaoAcademicaMISI, Function(x) x.Designacao)
 
         For Each grupo In From aluno In alunos Group aluno By aluno.Id_FormacaoMae Into Group
             Dim key = grupo.Id_FormacaoMae
@@ -94,7 +94,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Dim idSitEmprego = (From aluno In alunos
                             Select aluno.Id_SituacaoEmpregoMae).Distinct()
-        Dim sitEmprego = New InovarDal.DALMISI.SituacaoEmprego_MisiCollection().Where(InovarDal.DALMISI.SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, idSitEmprego).Load().ToDictionary(Function(x) x.Pk_SituacaoEmpregoMISI.GetValueOrDefault, Function(x) x.des_tipo)
+        Dim sitEmprego = New InovarDal.DALMISI.SituacaoEmprego_MisiCollection().Where(InovarDal.DALMISI.SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, idSitEmprego).Load().ToDictionary(Function(x) x.Pk_SituacaoEmpregoMISI, Function(x) x.Designacao)
 
         For Each grupo In From aluno In alunos Group aluno By aluno.Id_SituacaoEmpregoMae Into Group
             Dim key = grupo.Id_SituacaoEmpregoMae
@@ -207,7 +207,7 @@ Partial Public Class GraficosCaracterizacaoService
         Dim ge As New GraficoETabela
         Dim idParentesco = (From aluno In alunos
                             Select aluno.Id_Parentesco).Distinct()
-        Dim parentesco = New InovarDal.DALMISI.Parentesco_MisiCollection().Where(InovarDal.DALMISI.Parentesco_Misi.Columns.Id, SubSonic.Comparison.In, idParentesco).Load().ToDictionary(Function(x) x.Id, Function(x) x.Descricao)
+        Dim parentesco = New InovarDal.DALMISI.Parentesco_MisiCollection().Where(InovarDal.DALMISI.Parentesco_Misi.Columns.Id, SubSonic.Comparison.In, idParentesco).Load().ToDictionary(Function(x) x.Id, Function(x) x.Designacao)
         ge.Titulo = titulo
 
         For Each grupo In From aluno In alunos Group aluno By aluno.Id_Parentesco Into Group
@@ -241,7 +241,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Dim idNacionalidade = (From aluno In alunos
                                Select aluno.Id_NacionalidadeEE).Distinct()
-        Dim nacionalidades = New InovarDal.DALMISI.Nacionalidade_MisiCollection().Where(InovarDal.DALMISI.Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, idNacionalidade).Load().ToDictionary(Function(x) x.Pk_NacionalidadeMISI.GetValueOrDefault, Function(x) x.des_tipo)
+        Dim nacionalidades = New InovarDal.DALMISI.Nacionalidade_MisiCollection().Where(InovarDal.DALMISI.Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, idNacionalidade).Load().ToDictionary(Function(x) x.Pk_NacionalidadeMISI, Function(x) x.Designacao)
 
 
         For Each grupo In From aluno In alunos Group aluno By aluno.Id_NacionalidadeEE Into Group
@@ -274,7 +274,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Dim idFormAcademica = (From aluno In alunos
                                Select aluno.Id_FormacaoEE).Distinct()
-        Dim formacoes = New InovarDal.DALMISI.FormacaoAcademica_MisiCollection().Where(InovarDal.DALMISI.FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, idFormAcademica).Load().ToDictionary(Function(x) x.Pk_FormacaoAcademicaMISI.GetValueOrDefault, Function(x) x.des_tipo)
+        Dim formacoes = New InovarDal.DALMISI.FormacaoAcademica_MisiCollection().Where(InovarDal.DALMISI.FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, SubSonic.Comparison.In, idFormAcademica).Load().ToDictionary(Function(x) x.Pk_FormacaoAcademicaMISI, Function(x) x.Designacao)
 
         For Each grupo In From aluno In alunos Group aluno By aluno.Id_FormacaoEE Into Group
             Dim key = grupo.Id_FormacaoEE
@@ -306,7 +306,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Dim idSitEmprego = (From aluno In alunos
                             Select aluno.Id_SituacaoEmpregoEE).Distinct()
-        Dim sitEmprego = New InovarDal.DALMISI.SituacaoEmprego_MisiCollection().Where(InovarDal.DALMISI.SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, idSitEmprego).Load().ToDictionary(Function(x) x.Pk_SituacaoEmpregoMISI.GetValueOrDefault, Function(x) x.des_tipo)
+        Dim sitEmprego = New InovarDal.DALMISI.SituacaoEmprego_MisiCollection().Where(InovarDal.DALMISI.SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, SubSonic.Comparison.In, idSitEmprego).Load().ToDictionary(Function(x) x.Pk_SituacaoEmpregoMISI, Function(x) x.Designacao)
 
         For Each grupo In From aluno In alunos Group aluno By aluno.Id_SituacaoEmpregoEE Into Group
             Dim key = grupo.Id_SituacaoEmpregoEE

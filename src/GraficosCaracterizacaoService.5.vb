@@ -80,8 +80,8 @@ Partial Public Class GraficosCaracterizacaoService
 
     ''' <summary>
     ''' Lists the students taking Portuguese as a non-native language. Any other application gets an
-    ''' empty list. The student ids go straight into the IN list, so the list of students must not
-    ''' be empty.
+    ''' empty list. The students' enrolment ids go straight into the IN list, so the list of
+    ''' students must not be empty.
     ''' </summary>
     Private Function GetAlunosMatriculadosAPLNM() As List(Of Integer)
 
@@ -94,7 +94,7 @@ Partial Public Class GraficosCaracterizacaoService
                                   "     inner join  C_Disciplina on C_MatrizCurricular.FK_Disciplina = PK_Disciplina " &
                                   " where NomeExtenso like 'Português Língua Não Materna%'" &
                                   " and FK_SituacaoMatricula <> 5 " &
-                                  " and PK_Matricula in (" & String.Join(", ", alunos.Select(Function(x) x.PK_IdentAluno)) &
+                                  " and PK_Matricula in (" & String.Join(", ", alunos.Select(Function(x) x.PK_Matricula)) &
                                   ") "
             Dim tAPLNM As DataTable = Q(BdItem.Inovar, query)
 
@@ -112,7 +112,7 @@ Partial Public Class GraficosCaracterizacaoService
                                   "     inner join  C_Disciplina on C_MatrizCurricular.FK_Disciplina = PK_Disciplina " &
                                   " where NomeExtenso like 'Português Língua Não Materna%'" &
                                   " and FK_SituacaoMatricula <> 5 " &
-                                  " and PK_Matricula in (" & String.Join(", ", alunos.Select(Function(x) x.PK_IdentAluno)) &
+                                  " and PK_Matricula in (" & String.Join(", ", alunos.Select(Function(x) x.PK_Matricula)) &
                                   ") "
             Dim tAPLNM As DataTable = Q(BdItem.InovarProfissional, query)
 
@@ -179,6 +179,55 @@ Partial Public Class GraficosCaracterizacaoService
                                 " from M_Matricula join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EncarregadoEducacao ee on FK_EncarregadoEducacao = ee.PK_EncarregadoEducacao where FK_Turma = " & idTurma & " and FK_SituacaoDaMatricula in (1, 6, 8)").ToTypedList(Of Aluno)
     End Function
 
+    ''' <summary>
+    ''' The parents' values of the student, for the father's and mother's charts.
+    ''' </summary>
+    Private Function Apply_Retencoes_Pais(a As Aluno) As Aluno
+        a.Fk_PaisEncDeclMISI = a.ID_Nacionalidade_Pai
+        a.Fk_FormAcadPaiMISI = a.Codigo_Nivel_Pai
+        a.Fk_SituaPaiEmprMISI = a.ID_SituacaoEmp_Pai
+        a.Idade_IdaPai = IdadeAtual(a.DataNascimento_Pai)
+        a.Id_NacionalidadeMae = a.ID_Nacionalidade_Mae
+        a.Id_FormacaoMae = a.Codigo_Nivel_Mae
+        a.Id_SituacaoEmpregoMae = a.ID_SituacaoEmp_Mae
+        a.Idade = IdadeAtual(a.DataNascimento_Mae)
+        Return a
+    End Function
+
+    ''' <summary>
+    ''' The student's own values: social support tier, gender, nationality, needs, computer.
+    ''' </summary>
+    Private Function Apply_ASE(a As Aluno) As Aluno
+        a.DesignacaoEscalao = a.EscalaoAse
+        a.Genero = a.SEXO
+        a.PK_Nacionalidade = a.ID_Nacionalidade
+        a.EnsinoArticulado = a.AlunoComEnsinoArticulado
+        a.NEE = a.AlunoComNEE
+        a.Tens_computador_em_casa = a.TemComputador
+        a.Tens_internet_em_casa = a.TemInternet
+        Return a
+    End Function
+
+    ''' <summary>
+    ''' The guardian's values, for the guardian's charts.
+    ''' </summary>
+    Private Function Apply_PLNM(a As Aluno) As Aluno
+        a.Id_Parentesco = a.Tipo
+        a.Id_NacionalidadeEE = a.FK_Nacionalidade
+        a.Id_FormacaoEE = a.FK_FormacaoProfissional
+        a.Id_SituacaoEmpregoEE = a.FK_SituacaoEmprego
+        a.EE_Idade = IdadeAtual(a.DataNascimento).GetValueOrDefault()
+        Return a
+    End Function
+
+    ''' <summary>
+    ''' The age today of someone born on dn; Nothing for an unset date.
+    ''' </summary>
+    Private Shared Function IdadeAtual(dn As Date) As Integer?
+        If dn = Date.MinValue Then Return Nothing
+        Return CalculaIdade(dn, Date.Today)
+    End Function
+
     Private Function GetAlunosPro(idTurma As Integer) As List(Of Aluno)
         ' DISTINCT is needed because one enrolment has several lines across the class offers.
         ' Without it the same student would appear more than once.
@@ -199,7 +248,7 @@ Partial Public Class GraficosCaracterizacaoService
     ''' Whole years completed by outraData. Someone born on 20 May is still 13 on 19 May fourteen
     ''' years later.
     ''' </summary>
-    Public Function CalculaIdade(dn As Date, outraData As Date) As Integer
+    Public Shared Function CalculaIdade(dn As Date, outraData As Date) As Integer
         Dim idade As Integer = outraData.Year - dn.Year
         If (outraData.Month < dn.Month OrElse (outraData.Month = dn.Month AndAlso outraData.Day < dn.Day)) Then
             idade -= 1

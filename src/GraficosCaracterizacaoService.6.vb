@@ -76,6 +76,41 @@ Partial Public Class GraficosCaracterizacaoService
         Public Property FK_FormacaoProfissional As Integer
         Public Property FK_SituacaoEmprego As Integer
         Public Property DataNascimento As Date
+
+        'Valores dos gráficos
+        Public Property Genero As String
+        Public Property PK_Nacionalidade As Integer
+        Public Property DesignacaoEscalao As String
+        Public Property EnsinoArticulado As Boolean
+        Public Property NEE As Boolean
+        Public Property Tens_computador_em_casa As Boolean
+        Public Property Tens_internet_em_casa As Boolean
+        Public Property Fk_PaisEncDeclMISI As Integer
+        Public Property Fk_FormAcadPaiMISI As Integer
+        Public Property Fk_SituaPaiEmprMISI As Integer
+        Public Property Idade_IdaPai As Integer?
+        Public Property Id_NacionalidadeMae As Integer
+        Public Property Id_FormacaoMae As Integer
+        Public Property Id_SituacaoEmpregoMae As Integer
+        ''' <summary>
+        ''' The mother's age.
+        ''' </summary>
+        Public Property Idade As Integer?
+        Public Property Id_Parentesco As Integer
+        Public Property Id_NacionalidadeEE As Integer
+        Public Property Id_FormacaoEE As Integer
+        Public Property Id_SituacaoEmpregoEE As Integer
+        ''' <summary>
+        ''' The guardian's age, 0 when the guardian's birth date is unset.
+        ''' </summary>
+        Public Property EE_Idade As Integer
+
+        ''' <summary>
+        ''' The student's age on 15 September of the school year ano.
+        ''' </summary>
+        Public Function GetIdade(ano As Integer) As Integer
+            Return CalculaIdade(NASCIMENTO, New Date(ano, 9, 15))
+        End Function
     End Class
 
 End Class

@@ -1,10 +1,10 @@
 Imports Telerik.Reporting
 Imports Caracterizacao
 Imports Telerik.Reporting.Drawing
-Imports GalmelioDal
+Imports InovarDal
 Imports SubSonic
 Imports Caracterizacao.Load
-Imports GalmelioMais.Reporting
+Imports InovarMais.Reporting
 Imports Caracterizacao.Helpers
 Imports ServiceStack.Text
 

@@ -253,7 +253,7 @@ Partial Public Class GraficosCaracterizacaoXService
         M.Titulo = titulo
         ' Descriptions are loaded in a single IN query, limited to the codes present in the class.
         Dim Nacionalidade As IEnumerable(Of Integer) = alunos.Select(Function(s) s.NACIONALIDADEP_FK).Distinct()
-        Dim DN As Dictionary(Of Integer, String) = New Nacionalidade_MisiCollection().Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, Comparison.In, Nacionalidade).Load().ToDictionary(Of Integer, String)(Function(t) t.PK_natmisi, Function(t) t.des_natmisi)
+        Dim DN As Dictionary(Of Integer, String) = New Nacionalidade_MisiCollection().Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, Comparison.In, Nacionalidade).Load().ToDictionary(Of Integer, String)(Function(t) t.Pk_NacionalidadeMISI, Function(t) t.Designacao)
 
         ' One slice and one row per code. Each percentage is taken over the whole class.
         For Each gips In From a In alunos Group By a.NACIONALIDADEP_FK Into Group
@@ -274,7 +274,7 @@ Partial Public Class GraficosCaracterizacaoXService
         ' Descriptions are loaded in a single IN query, limited to the education codes present in
         ' the class.
         Dim Formacao_Academica As IEnumerable(Of Integer) = alunos.Select(Function(s) s.FORMACAOP_FK).Distinct()
-        Dim DN As Dictionary(Of Integer, String) = New FormacaoAcademica_MisiCollection().Where(FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, Comparison.In, Formacao_Academica).Load().ToDictionary(Of Integer, String)(Function(t) t.PK_FormacaoAcademicmisi, Function(t) t.Grau_formacaoacadmisi)
+        Dim DN As Dictionary(Of Integer, String) = New FormacaoAcademica_MisiCollection().Where(FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, Comparison.In, Formacao_Academica).Load().ToDictionary(Of Integer, String)(Function(t) t.Pk_FormacaoAcademicaMISI, Function(t) t.Designacao)
 
         ' One slice and one row per education code. Each percentage is taken over the whole class.
         For Each gips In From a In alunos Group By a.FORMACAOP_FK Into Group

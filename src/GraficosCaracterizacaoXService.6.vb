@@ -39,7 +39,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim lIDsform As IEnumerable(Of Integer) = alunos.Select(Function(x) x.FK_FormacaoProfissional).Distinct
 
 
-        Dim dDsFa = New FormacaoAcademica_MisiCollection().Where(FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, Comparison.In, lIDsform).Load().ToDictionary(Function(x) x.Id, Function(x) x.Descricao)
+        Dim dDsFa = New FormacaoAcademica_MisiCollection().Where(FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, Comparison.In, lIDsform).Load().ToDictionary(Function(x) x.Pk_FormacaoAcademicaMISI, Function(x) x.Designacao)
 
 
         ' One slice and one table row per id, with counts summing to alunos.Count.
@@ -74,7 +74,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim lIDs As IEnumerable(Of Integer) = alunos.Select(Function(x) x.FK_SituacaoEmprego).Distinct
 
 
-        Dim dDsEm = New SituacaoEmprego_MisiCollection().Where(SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, Comparison.In, lIDs).Load().ToDictionary(Function(x) x.Id, Function(x) x.Descricao)
+        Dim dDsEm = New SituacaoEmprego_MisiCollection().Where(SituacaoEmprego_Misi.Columns.Pk_SituacaoEmpregoMISI, Comparison.In, lIDs).Load().ToDictionary(Function(x) x.Pk_SituacaoEmpregoMISI, Function(x) x.Designacao)
 
 
         For Each grupo In alunos.GroupBy(Function(x) x.FK_SituacaoEmprego)
@@ -101,10 +101,10 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Dim gt As New GraficoETabela
         gt.Titulo = titulo
-        Dim filtroAlunos = alunos.FindAll(Function(x) Not x.NASCIMENTO Is Nothing)
-        ' NASCIMENTO is read as a day count from 1 January 1970; Math.Abs makes negative counts
-        ' fall after that date as well. Students without a birth date are left out of the bands.
-        Dim lIdades As IEnumerable(Of Integer) = filtroAlunos.Select(Function(x) (New DateTime(1970, 1, 1) + New TimeSpan(Math.Abs(x.NASCIMENTO), 0, 0, 0)).CalculaIdade(DateTime.Now))
+        Dim filtroAlunos = alunos.FindAll(Function(x) x.DataNascimento <> Date.MinValue)
+        ' The guardian's age today, from the guardian's birth date. Students without a guardian's
+        ' birth date are left out of the bands.
+        Dim lIdades As IEnumerable(Of Integer) = filtroAlunos.Select(Function(x) CalculaIdade(x.DataNascimento, DateTime.Now))
         ' With no birth dates there is nothing to chart, so slot 42 is left untouched.
         If Not lIdades.Any Then Exit Sub
 
@@ -154,13 +154,13 @@ Partial Public Class GraficosCaracterizacaoXService
 
         '-- alunos LO com aplnm
 
-        Dim tem As Boolean = alunos.Any(Function(x) x.App = AppItem.ONLINE)
+        Dim tem As Boolean = alunos.Any(Function(x) x.App = AppItem.Inovar)
 
         If tem Then
 
             ' LIKE without wildcards matches the subject name exactly. Matrículas are filtered to
             ' the regular students in the list.
-            dt = SQL.Q(BdItem.ONLINE, "select          FK_Aluno from M_Matricula inner join M_LinhaMatricula on PK_Matricula = FK_Matricula       inner join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno       inner join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular      inner join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular       inner join  M_Turma on M_Matricula.FK_Turma = PK_Turma      inner join  C_Disciplina on C_MatrizCurricular.FK_Disciplina = PK_Disciplina  where NomeExtenso like 'Português Língua Não Materna' and FK_SituacaoDaMatricula <> 5  and PK_Matricula in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.ONLINE).Select(Function(x) x.PK_Matricula)) & ") ")
+            dt = SQL.Q(BdItem.Inovar, "select          FK_Aluno from M_Matricula inner join M_LinhaMatricula on PK_Matricula = FK_Matricula       inner join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno       inner join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular      inner join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular       inner join  M_Turma on M_Matricula.FK_Turma = PK_Turma      inner join  C_Disciplina on C_MatrizCurricular.FK_Disciplina = PK_Disciplina  where NomeExtenso like 'Português Língua Não Materna' and FK_SituacaoDaMatricula <> 5  and PK_Matricula in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.Inovar).Select(Function(x) x.PK_Matricula)) & ") ")
 
             ' Returns here, so the vocational query runs only when no regular student is in the
             ' list.
@@ -170,13 +170,13 @@ Partial Public Class GraficosCaracterizacaoXService
 
         '-- alunos PRO com aplnm
 
-        tem = alunos.Any(Function(x) x.App = AppItem.PROFISSIONAL)
+        tem = alunos.Any(Function(x) x.App = AppItem.InovarProfissional)
 
         If tem Then
 
             ' The vocational schema reaches the matrix through C_DistribuicaoCurricular and takes
             ' the class from the curricular offering.
-            dt = SQL.Q(BdItem.PROFISSIONAL, "select          FK_Aluno from M_Matricula inner join M_LinhaMatricula on PK_Matricula = FK_Matricula       inner join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno       inner join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular      inner join C_DistribuicaoCurricular on FK_DistribuicaoCurricular = PK_DistribuicaoCurricular     inner join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular       inner join  M_Turma on M_OfertaCurricular.FK_Turma = PK_Turma      inner join  C_Disciplina on C_MatrizCurricular.FK_Disciplina = PK_Disciplina  where NomeExtenso like 'Português Língua Não Materna' and FK_SituacaoMatricula <> 5  and PK_Matricula in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.PROFISSIONAL).Select(Function(x) x.PK_Matricula)) & ") ")
+            dt = SQL.Q(BdItem.InovarProfissional, "select          FK_Aluno from M_Matricula inner join M_LinhaMatricula on PK_Matricula = FK_Matricula       inner join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno       inner join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular      inner join C_DistribuicaoCurricular on FK_DistribuicaoCurricular = PK_DistribuicaoCurricular     inner join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular       inner join  M_Turma on M_OfertaCurricular.FK_Turma = PK_Turma      inner join  C_Disciplina on C_MatrizCurricular.FK_Disciplina = PK_Disciplina  where NomeExtenso like 'Português Língua Não Materna' and FK_SituacaoMatricula <> 5  and PK_Matricula in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.InovarProfissional).Select(Function(x) x.PK_Matricula)) & ") ")
 
             Return dt.Distinct("FK_Aluno")
 
@@ -190,15 +190,15 @@ Partial Public Class GraficosCaracterizacaoXService
     End Function
 
     Private Function GetRetencoes() As Dictionary(Of Integer, Integer)
-        ' Only regular (ONLINE) students are passed to the loader.
-        Return RetencoesRegularLoader.HashHistoricoGlobal(alunos.FindAll(Function(x) x.App = AppItem.ONLINE).Select(Function(x) x.PK_IdentAluno))
+        ' Only regular students are passed to the loader.
+        Return RetencoesRegularLoader.HashHistoricoGlobal(alunos.FindAll(Function(x) x.App = AppItem.Inovar).Select(Function(x) x.PK_IdentAluno))
     End Function
 
     Private Function GetAnosRetencoes() As Dictionary(Of Integer, List(Of Integer))
         ' Enrolments and the school history are merged by UNION, so a student, level and year
         ' found in both counts once. A level seen more than once is a repeated year, and Total is
         ' the number of repeats.
-        Dim dtHist As DataTable = SQL.Q(BdItem.ONLINE, "select " & _
+        Dim dtHist As DataTable = SQL.Q(BdItem.Inovar, "select " & _
                                      "     count(FK_Nivel) - 1 Total ," & _
                                      "      FK_Aluno ," & _
                                      "      fk_nivel  " & _
@@ -207,18 +207,18 @@ Partial Public Class GraficosCaracterizacaoXService
                                      "      fk_nivel  , " & _
                                      "	AnoLectivo   " & _
                                      "    from M_Matricula  join M_Turma on pk_turma = fk_turma " & _
-                                     " where FK_Aluno in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.ONLINE).Select(Function(x) x.PK_IdentAluno)) & ") and FK_SituacaoDaMatricula <> 7 and fk_nivel > 4 " & _
+                                     " where FK_Aluno in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.Inovar).Select(Function(x) x.PK_IdentAluno)) & ") and FK_SituacaoDaMatricula <> 7 and fk_nivel > 4 " & _
                                      " union" & _
                                      " SELECT     " & _
                                      " Pk_IdentAluno as FK_Aluno," & _
                                      "     FK_AnoEscolar as FK_Nivel," & _
                                      " 	AnoLectivo  " & _
                                      " 	" & _
-                                     "	FROM " & SQL.GetBdName(BdItem.Inovar) & ".dbo.D_PercursoEscolarAluno	" & _
+                                     "	FROM " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_PercursoEscolarAluno	" & _
                                      " 	" & _
-                                     "	join " & SQL.GetBdName(BdItem.Inovar) & ".dbo.I_IdentAluno" & _
+                                     "	join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno" & _
                                      " on Pk_IdentAluno = FK_Aluno" & _
-                                     " where FK_Aluno in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.ONLINE).Select(Function(x) x.PK_IdentAluno)) & ") and FK_AnoEscolar > 4   " & _
+                                     " where FK_Aluno in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.Inovar).Select(Function(x) x.PK_IdentAluno)) & ") and FK_AnoEscolar > 4   " & _
                                      ")) as mergedtable group by FK_Aluno ,fk_nivel  having count(FK_Nivel)  > 1 order by FK_Aluno")
 
         Dim retorno As New Dictionary(Of Integer, List(Of Integer))
@@ -241,18 +241,18 @@ Partial Public Class GraficosCaracterizacaoXService
     End Function
 
     Private Function GetRetencaoNoAno(anoLetivo As Integer) As Dictionary(Of Integer, List(Of Integer))
-        Return RetencoesRegularLoader.HashHistoricoAno(alunos.FindAll(Function(x) x.App = AppItem.ONLINE).Select(Function(x) x.PK_IdentAluno), anoLetivo)
+        Return RetencoesRegularLoader.HashHistoricoAno(alunos.FindAll(Function(x) x.App = AppItem.Inovar).Select(Function(x) x.PK_IdentAluno), anoLetivo)
     End Function
 
     Private Function GetAlunos(lIdsTurma As List(Of Integer)) As List(Of Aluno)
         ' Only matrículas with status 1, 6 or 8 are loaded. The guardian columns come from a left
         ' join, so they may be empty.
-        Dim dt As DataTable = SQL.Q(BdItem.ONLINE, "select PK_Matricula, NumeroProcesso, PK_IdentAluno, i.SEXO, ID_Nacionalidade, NASCIMENTO, EscalaoAse, " & _
+        Dim dt As DataTable = SQL.Q(BdItem.Inovar, "select PK_Matricula, NumeroProcesso, PK_IdentAluno, i.SEXO, ID_Nacionalidade, NASCIMENTO, EscalaoAse, " & _
                                     "AlunoComEnsinoArticulado, TemComputador, TemInternet, AlunoComNEE, ID_Nacionalidade_Pai, Codigo_Nivel_Pai, ID_SituacaoEmp_Pai, " & _
                                     "DataNascimento_Pai, ID_Nacionalidade_Mae, Codigo_Nivel_Mae, ID_SituacaoEmp_Mae, DataNascimento_Mae, " & _
                                     "ee.Tipo, ee.FK_Nacionalidade, ee.FK_FormacaoProfissional, ee.FK_SituacaoEmprego, ee.DataNascimento from M_Matricula " & _
-                                    "join " & SQL.GetBdName(BdItem.Inovar) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " & _
-                                    "left join " & SQL.GetBdName(BdItem.Inovar) & ".dbo.D_EncarregadoEducacao ee on FK_EncarregadoEducacao = ee.PK_EncarregadoEducacao " & _
+                                    "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " & _
+                                    "left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EncarregadoEducacao ee on FK_EncarregadoEducacao = ee.PK_EncarregadoEducacao " & _
                                     "where FK_Turma in (" & lIdsTurma.ToCsv & ") and FK_SituacaoDaMatricula in (1, 6, 8)")
 
 
@@ -260,7 +260,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         ' The query has no source column, so the origin is set after mapping; later queries split
         ' students by App.
-        lAlunos.ForEach(Sub(x) x.App = AppItem.ONLINE)
+        lAlunos.ForEach(Sub(x) x.App = AppItem.Inovar)
 
         Return lAlunos
     End Function
@@ -268,21 +268,21 @@ Partial Public Class GraficosCaracterizacaoXService
     Private Function GetAlunosPro(lIdsTurma As List(Of Integer)) As List(Of Aluno)
         ' DISTINCT is needed because the join through M_LinhaMatricula yields one row per
         ' enrolment line.
-        Dim dt As DataTable = SQL.Q(BdItem.PROFISSIONAL, "select distinct PK_Matricula, NumeroProcesso, PK_IdentAluno, i.SEXO, ID_Nacionalidade, NASCIMENTO, EscalaoAse, " & _
+        Dim dt As DataTable = SQL.Q(BdItem.InovarProfissional, "select distinct PK_Matricula, NumeroProcesso, PK_IdentAluno, i.SEXO, ID_Nacionalidade, NASCIMENTO, EscalaoAse, " & _
   "TemComputador, TemInternet, AlunoComNEE,  ID_Nacionalidade_Pai, Codigo_Nivel_Pai, ID_SituacaoEmp_Pai, DataNascimento_Pai,   " & _
 "ID_Nacionalidade_Mae, Codigo_Nivel_Mae, ID_SituacaoEmp_Mae, DataNascimento_Mae,   ee.Tipo, ee.FK_Nacionalidade, ee.FK_FormacaoProfissional, " & _
 "ee.FK_SituacaoEmprego, ee.DataNascimento  " & _
 " from M_OfertaCurricular join M_OfertaTurno on PK_OfertaCurricular = FK_OfertaCurricular" & _
 " join M_LinhaMatricula on PK_OfertaTurno = FK_OfertaTurno" & _
 " join M_Matricula  on FK_Matricula = PK_Matricula" & _
-" join " & SQL.GetBdName(BdItem.Inovar) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno  " & _
+" join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno  " & _
                                     " left join  D_EncarregadoEducacao ee on EncarregadoEducacao = ee.PK_EncarregadoEducacao  " & _
                                     " where FK_Turma in (" & lIdsTurma.ToCsv & ") and FK_SituacaoMatricula = 1")
 
         Dim lAlunos As List(Of Aluno) = dt.ToTypedList(Of Aluno)()
 
         ' Marks the origin so later queries go to the vocational database.
-        lAlunos.ForEach(Sub(x) x.App = AppItem.PROFISSIONAL)
+        lAlunos.ForEach(Sub(x) x.App = AppItem.InovarProfissional)
 
         Return lAlunos
     End Function
@@ -290,7 +290,7 @@ Partial Public Class GraficosCaracterizacaoXService
 #End Region
 
 
-    Public Function CalculaIdade(ByVal dn As DateTime, ByVal outraData As DateTime) As Integer
+    Public Shared Function CalculaIdade(ByVal dn As DateTime, ByVal outraData As DateTime) As Integer
         Dim r As Integer = outraData.Year - dn.Year
 
 

@@ -72,6 +72,79 @@ Partial Public Class GraficosCaracterizacaoXService
         Public Property FK_SituacaoEmprego As Integer
         Public Property DataNascimento As DateTime
         Public Property App As AppItem
+
+        Public Property Genero As String
+        Public Property FK_NacionalidadeMisi As Integer
+        Public Property I_Escalao_ASE As String
+        Public Property Necessidades_Especiais As Boolean?
+        Public Property Frequenta_Ensino_articulado As Boolean
+        Public Property Fl_Computador As Boolean
+        Public Property Fl_Internet As Boolean
+        Public Property TipoEnsino As Caracterizacao.Helpers.TipoDeEnsino
+        Public Property SOResultado As InovarDal._Cache.SO_RESULTADOS
+        Public Property NACIONALIDADEP_FK As Integer
+        Public Property FORMACAOP_FK As Integer
+        Public Property Pais_SituacaoEmpregoId As Integer
+        Public Property Pais_IdadeAprox As Integer?
+        Public Property Mae_NacionalidadeId As Integer
+        Public Property Mae_FormacaoId As Integer
+        Public Property Mae_SituacaoEmpregoId As Integer
+        Public Property Mae_IdadeAprox As Integer?
+        Public Property EE_GrauParentescoId As Integer
+        Public Property EE_NacionalidadeId As Integer
+
+        ''' <summary>
+        ''' The student's own values. No column gives the school result, so every student counts
+        ''' as Final_Pos_Recurso.
+        ''' </summary>
+        Public Sub ManageAluno()
+            Genero = SEXO
+            FK_NacionalidadeMisi = ID_Nacionalidade
+            I_Escalao_ASE = EscalaoAse
+            Necessidades_Especiais = AlunoComNEE
+            Frequenta_Ensino_articulado = AlunoComEnsinoArticulado
+            Fl_Computador = TemComputador
+            Fl_Internet = TemInternet
+            TipoEnsino = If(App = AppItem.Inovar, Caracterizacao.Helpers.TipoDeEnsino.Regular, Caracterizacao.Helpers.TipoDeEnsino.Profissional)
+            SOResultado = InovarDal._Cache.SO_RESULTADOS.Final_Pos_Recurso
+        End Sub
+
+        ''' <summary>
+        ''' The parents' values.
+        ''' </summary>
+        Public Sub ManageEducandoAsNumber()
+            NACIONALIDADEP_FK = ID_Nacionalidade_Pai
+            FORMACAOP_FK = Codigo_Nivel_Pai
+            Pais_SituacaoEmpregoId = ID_SituacaoEmp_Pai
+            Pais_IdadeAprox = IdadeAtual(DataNascimento_Pai)
+            Mae_NacionalidadeId = ID_Nacionalidade_Mae
+            Mae_FormacaoId = Codigo_Nivel_Mae
+            Mae_SituacaoEmpregoId = ID_SituacaoEmp_Mae
+            Mae_IdadeAprox = IdadeAtual(DataNascimento_Mae)
+        End Sub
+
+        ''' <summary>
+        ''' The guardian's values.
+        ''' </summary>
+        Public Sub ManageEncarregado()
+            EE_GrauParentescoId = Tipo
+            EE_NacionalidadeId = FK_Nacionalidade
+        End Sub
+
+        ''' <summary>
+        ''' The student's age on 15 September of the school year ano.
+        ''' </summary>
+        Public Function GetIdade(ano As Integer) As Integer
+            Return CalculaIdade(NASCIMENTO, New DateTime(ano, 9, 15))
+        End Function
+
+        ''' <summary>
+        ''' The age today of someone born on dn; Nothing for an unset date.
+        ''' </summary>
+        Private Shared Function IdadeAtual(dn As DateTime) As Integer?
+            If dn = DateTime.MinValue Then Return Nothing
+            Return CalculaIdade(dn, DateTime.Today)
+        End Function
     End Class
 
     ''' <summary>

@@ -28,7 +28,7 @@ Partial Public Class GraficosCaracterizacaoXService
     End Function
 
     ''' <summary>
-    ''' Keys are class ids and values the application they belong to. Only InovarEB and
+    ''' Keys are class ids and values the application they belong to. Only Inovar and
     ''' InovarProfissional entries are read; any other entry is ignored.
     ''' </summary>
     Public Sub New(ByVal lIdsTurma As Dictionary(Of Integer, AppItem), idQuestionario As String)
@@ -41,8 +41,8 @@ Partial Public Class GraficosCaracterizacaoXService
         ' anoLet and anoCurri come from the first class of each group. When both groups are
         ' present, the Profissional block runs second and its values win. With neither group, both
         ' stay 0.
-        If lIdsTurma.Any(Function(r) r.Value = AppItem.InovarEB) Then
-            Dim lIdsTurmas As List(Of Integer) = (From r In lIdsTurma Where r.Value = AppItem.InovarEB Select r.Key).ToList
+        If lIdsTurma.Any(Function(r) r.Value = AppItem.Inovar) Then
+            Dim lIdsTurmas As List(Of Integer) = (From r In lIdsTurma Where r.Value = AppItem.Inovar Select r.Key).ToList
             Dim dT As New DALENSINOBASICO.Turma(lIdsTurmas.First)
             anoLet = dT.AnoLectivo
             anoCurri = dT.Fk_Ano
@@ -62,23 +62,23 @@ Partial Public Class GraficosCaracterizacaoXService
         alunos.ForEach(Sub(a) a.ManageEducandoAsNumber())
         alunos.ForEach(Sub(a) a.ManageEncarregado())
 
-        Dim oLoader As New Loader(SQL.GetConnectionString(BdItem.InovarContext),
-                              SQL.GetConnectionString(BdItem.InovarCaracterizacao),
-                              SQL.GetConnectionString(BdItem.Inovar),
-                              SQL.GetConnectionString(BdItem.InovarDB),
-                              SQL.GetConnectionString(BdItem.IA))
+        Dim oLoader As New Loader(SQL.GetConnectionString(BdItem.Caraterizacao),
+                              SQL.GetConnectionString(BdItem.Core),
+                              SQL.GetConnectionString(BdItem.PAS),
+                              SQL.GetConnectionString(BdItem.InovarMais),
+                              SQL.GetConnectionString(BdItem.LegacyProj4))
 
         Dim idQu = idQuestionario
 
         Dim resps As List(Of CaraterizacaoAluno) = New List(Of CaraterizacaoAluno)
 
-        If alunos.Any(Function(a) a.TipoEnsino = TipoDeEnsino.InovarEB) Then
+        If alunos.Any(Function(a) a.TipoEnsino = TipoDeEnsino.Regular) Then
             ' Answers are loaded separately for each type of teaching. Both calls use the single
             ' anoLet chosen above.
-            resps.AddRange(oLoader.GetCaracterizacaoTurma(alunos.FindAll(Function(a) a.TipoEnsino = TipoDeEnsino.InovarEB).Select(Function(a) a.Id), anoLet, TipoDeEnsino.InovarEB, idQu))
+            resps.AddRange(oLoader.GetCaracterizacaoTurma(alunos.FindAll(Function(a) a.TipoEnsino = TipoDeEnsino.Regular).Select(Function(a) a.PK_IdentAluno), anoLet, TipoDeEnsino.Regular, idQu))
         End If
-        If alunos.Any(Function(a) a.TipoEnsino = TipoDeEnsino.InovarProfissional) Then
-            resps.AddRange(oLoader.GetCaracterizacaoTurma(alunos.FindAll(Function(a) a.TipoEnsino = TipoDeEnsino.InovarProfissional).Select(Function(a) a.Id), anoLet, TipoDeEnsino.InovarProfissional, idQu))
+        If alunos.Any(Function(a) a.TipoEnsino = TipoDeEnsino.Profissional) Then
+            resps.AddRange(oLoader.GetCaracterizacaoTurma(alunos.FindAll(Function(a) a.TipoEnsino = TipoDeEnsino.Profissional).Select(Function(a) a.PK_IdentAluno), anoLet, TipoDeEnsino.Profissional, idQu))
         End If
 
         ' idQuestionario must match the Id of a configuration for anoLet. Otherwise FirstOrDefault
@@ -95,25 +95,25 @@ Partial Public Class GraficosCaracterizacaoXService
 
             ' Collects every value stored under this question's key across all loaded answers, so
             ' the list can be shorter than the class.
-            Dim UserAnswer As List(Of String) = (From r In resps From kp In r.LResposta Where kp.Key = pergUtilizador Select kp.Value).ToList
+            Dim UserAnswer As List(Of String) = (From r In resps From kp In r.Respostas Where kp.Key = pergUtilizador Select kp.Value).ToList
 
             If pergunta.CreatedByUser Then
 
                 Dim bSort As Boolean = False
 
-                If pergunta.TipoResposta = TiposResposta.MultiText Then
+                If pergunta.TipoResposta = TiposResposta.MultiSelecao_MarcarCaixa Then
                     bSort = True
                 End If
 
                 ' Combo answers are sorted only when there are more than 10 values.
-                If (pergunta.TipoResposta = TiposResposta.Combo OrElse pergunta.TipoResposta = TiposResposta.ComboMultiSel) AndAlso UserAnswer.Count > 10 Then
+                If (pergunta.TipoResposta = TiposResposta.MultiSelecao_DropDown OrElse pergunta.TipoResposta = TiposResposta.SelecaoSimples) AndAlso UserAnswer.Count > 10 Then
                     bSort = True
                 End If
 
                 ' Text questions are charted from the configured Intervalo pairs. Each pair is
                 ' emitted once per answer equal to its key, and answers that match no key are
                 ' dropped.
-                If pergunta.TipoResposta = TiposResposta.Texto Then
+                If pergunta.TipoResposta = TiposResposta.SelecaoRelacao Then
                     Dim LinhasVals As New List(Of String)
 
                     For Each kp As KeyValuePair(Of String, String) In pergunta.Intervalo
@@ -149,10 +149,10 @@ Partial Public Class GraficosCaracterizacaoXService
                 Case "Saúde"
                     ' The health and medication charts also receive the detail answers stored
                     ' under a separate key.
-                    Dim LinhasVals As List(Of String) = (From r In resps From kp In r.LResposta Where kp.Key = "SaudeProblemas" Select kp.Value).ToList
+                    Dim LinhasVals As List(Of String) = (From r In resps From kp In r.Respostas Where kp.Key = "SaudeProblemas" Select kp.Value).ToList
                     GraficoGenerico(UserAnswer, LinhasVals, "Tens problemas de saúde?", True)
                 Case "Medicação"
-                    Dim LinhasVals As List(Of String) = (From r In resps From kp In r.LResposta Where kp.Key = "SaudeMedicacao" Select kp.Value).ToList
+                    Dim LinhasVals As List(Of String) = (From r In resps From kp In r.Respostas Where kp.Key = "SaudeMedicacao" Select kp.Value).ToList
                     GraficoGenerico(UserAnswer, LinhasVals, "Tomas alguma medicação habitualmente?", True)
                 Case "Agregado"
                     GraficoGenerico(UserAnswer, "Com quem vives habitualmente?", True, False)
@@ -210,7 +210,7 @@ Partial Public Class GraficosCaracterizacaoXService
                 Case "NEE"
                     Aluno_NEE("Com necessidades educativas específicas")
                 Case "Portugues lingua não materna"
-                    Dim LinhasVals As List(Of String) = (From r In resps From kp In r.LResposta Where kp.Key = "AlunoPortugues" Select kp.Value).ToList
+                    Dim LinhasVals As List(Of String) = (From r In resps From kp In r.Respostas Where kp.Key = "AlunoPortugues" Select kp.Value).ToList
                     Aluno_PLNM(LinhasVals, "Português é a língua materna?")
                 Case "PC"
                     Aluno_Tens_computador_em_casa("Com computador")

@@ -39,7 +39,7 @@ Partial Public Class GraficosCaracterizacaoService
         alunos.ForEach(Function(bb) Apply_ASE(bb))
         alunos.ForEach(Function(bb) Apply_PLNM(bb))
         ' Distinct means a student who appears twice in the list is loaded only once.
-        Dim alunosIds = alunos.Select(Function(bb) bb.studentPersonalData.Pupil.Id).Distinct()
+        Dim alunosIds = alunos.Select(Function(bb) bb.PK_IdentAluno).Distinct()
 
         Dim l As New Caracterizacao.Load.Loader(InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.Caraterizacao), InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.Core), InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.PAS), InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.InovarMais), InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.LegacyProj4))
 
@@ -51,7 +51,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Dim tipoEnsino As Caracterizacao.Helpers.TipoDeEnsino
         tipoEnsino = Caracterizacao.Helpers.TipoDeEnsino.Regular
-        If app = Inovarmais.Core.Shared.AppItem.Profissional Then
+        If app = Inovarmais.Core.Shared.AppItem.InovarProfissional Then
             tipoEnsino = Caracterizacao.Helpers.TipoDeEnsino.Profissional
         End If
 
@@ -64,7 +64,7 @@ Partial Public Class GraficosCaracterizacaoService
         ' and reading q.Perguntas fails.
         Dim q = questionarios.FirstOrDefault(Function(i) i.Id = IdQuestionario)
 
-        Dim perguntas As List(Of Caracterizacao.Config.Pergunta) = q.Perguntas.OrderBy(Function(ii) ii.Index).ThenBy(Function(j) j.Index).ToList
+        Dim perguntas As List(Of Caracterizacao.Config.Pergunta) = q.Perguntas.OrderBy(Function(ii) ii.Ordem).ThenBy(Function(j) j.PerguntaId).ToList
 
         For Each pergunta In perguntas
 
@@ -98,7 +98,7 @@ Partial Public Class GraficosCaracterizacaoService
                 If pergunta.TipoResposta = Caracterizacao.Helpers.TiposResposta.SelecaoRelacao Then
                     Dim arr As New List(Of String)()
                     For Each kv In pergunta.Intervalo
-                        Dim totalItemsAnswered = respQ1.Count(Function(i) i = kv.Key)
+                        Dim totalItemsAnswered = respQ1.Where(Function(i) i = kv.Key).Count()
                         For i = 1 To totalItemsAnswered
                             arr.Add("[" & Chr(34) & kv.Key & Chr(34) & ", " & Chr(34) & kv.Value & Chr(34) & "]")
 
