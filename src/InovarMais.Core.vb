@@ -124,7 +124,9 @@ Namespace Global.InovarMais.Core.Extensions.Data
                 For Each column As DataColumn In table.Columns
                     Dim prop = GetType(T).GetProperty(column.ColumnName, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)
                     If prop Is Nothing OrElse row.IsNull(column) Then Continue For
-                    prop.SetValue(item, Convert.ChangeType(row(column), If(Nullable.GetUnderlyingType(prop.PropertyType), prop.PropertyType)))
+                    ' PostgreSQL's date arrives as DateOnly.
+                    Dim valor = If(TypeOf row(column) Is DateOnly, CType(row(column), DateOnly).ToDateTime(TimeOnly.MinValue), row(column))
+                    prop.SetValue(item, Convert.ChangeType(valor, If(Nullable.GetUnderlyingType(prop.PropertyType), prop.PropertyType)))
                 Next
                 lista.Add(item)
             Next
