@@ -36,7 +36,7 @@ Partial Public Class GraficosCaracterizacaoService
                 Dim dsGTemp As List(Of GraficoETabela.ItemGrafico) = dsG.Take(nMax - 1).ToList
                 Dim dsGSR As List(Of GraficoETabela.ItemGrafico) = dsG.Skip(nMax - 1).Take((item.Value.DSGrafico.Count - (nMax - 1))).ToList
                 Dim tallestBar As GraficoETabela.ItemGrafico = dsGSR.First 'Prepara-se para analisar o utlimo valor da tabela truncada
-                Dim lSRDS As List(Of GraficoETabela.ItemGrafico) = dsGTemp.FindAll(Function(rX) rX.Value > tallestBar.Value)
+                Dim lSRDS As List(Of GraficoETabela.ItemGrafico) = dsGTemp.FindAll(Function(rX) rX.Value < tallestBar.Value)
                 If lSRDS.Any Then
                     dsGSR.AddRange(lSRDS) 'Adicionar os sem respostas a DSSemRespostas
                     lSRDS.ForEach(Sub(rX) dsGTemp.Remove(rX)) 'Retirar sem resposta do dataset
@@ -62,7 +62,7 @@ Partial Public Class GraficosCaracterizacaoService
                 Dim dsTTemp As List(Of GraficoETabela.ItemTabela) = dsT.Take(nMax - 1).ToList
                 Dim dsTSR As List(Of GraficoETabela.ItemTabela) = dsT.Skip(nMax - 1).Take((item.Value.DSTabela.Count - (nMax - 1))).ToList
                 Dim tallestBar As GraficoETabela.ItemTabela = dsTSR.First
-                Dim lSRDST As List(Of GraficoETabela.ItemTabela) = dsTTemp.FindAll(Function(rX) rX.Valor > tallestBar.Valor)
+                Dim lSRDST As List(Of GraficoETabela.ItemTabela) = dsTTemp.FindAll(Function(rX) rX.Valor < tallestBar.Valor)
                 If lSRDST.Any Then
                     dsTSR.AddRange(lSRDST)
                     lSRDST.ForEach(Sub(rX) dsTTemp.Remove(rX))
