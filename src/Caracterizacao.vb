@@ -113,9 +113,9 @@ Namespace Global.Caracterizacao.Load
         ''' </summary>
         Public Function GetCaracterizacaoTurma(ids As IEnumerable(Of Integer), ano As Integer, tipo As Helpers.TipoDeEnsino, idQuestionario As String) As List(Of CaraterizacaoAluno)
             Dim respostas = Q(caraterizacao, "select FK_Aluno, Chave, Valor from RespostaAluno where FK_Aluno = any(@p0) and AnoLectivo = @p1 and TipoEnsino = @p2 and FK_Questionario = @p3 order by Id",
-                              ids.ToArray(), ano, CInt(tipo), idQuestionario).Rows.Cast(Of DataRow)()
+                              ids.ToArray(), ano, CInt(tipo), idQuestionario).Rows.Cast(Of DataRow)().ToLookup(Function(r) CInt(r("fk_aluno")))
             Return ids.Select(Function(id) New CaraterizacaoAluno With {
-                .Respostas = respostas.Where(Function(r) CInt(r("fk_aluno")) = id).Select(Function(r) New KeyValuePair(Of String, String)(r("chave"), r.Try("valor", ""))).ToList()
+                .Respostas = respostas(id).Select(Function(r) New KeyValuePair(Of String, String)(r("chave"), r.Try("valor", ""))).ToList()
             }).ToList()
         End Function
     End Class

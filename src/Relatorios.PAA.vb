@@ -20,8 +20,8 @@ Namespace Global.Relatorios.PAA
     End Class
 
     ''' <summary>
-    ''' A page of the plan: the header data, when it shows one, and its formula, Conteudo, which is also its
-    ''' DataSource.
+    ''' A page of the plan: the header data, when it shows one, and its formula, Conteudo, which
+    ''' is also its DataSource.
     ''' </summary>
     Public MustInherit Class PaginaPAA(Of TFormula)
         Inherits Report
@@ -51,9 +51,8 @@ Namespace Global.Relatorios.PAA
         End Class
 
         ''' <summary>
-        ''' Set when the page is shown in the class plan, with its title.
+        ''' The title shown when the page is in the class plan; Nothing otherwise.
         ''' </summary>
-        Public ReadOnly Property ModoPlanoTurma As Boolean
         Public ReadOnly Property Titulo As String
 
         Public Sub New(comCabecalho As Boolean, dados As Construtor)
@@ -61,7 +60,6 @@ Namespace Global.Relatorios.PAA
         End Sub
 
         Public Sub AtivarModoPlanoTurma(titulo As String)
-            _ModoPlanoTurma = True
             _Titulo = titulo
         End Sub
 
