@@ -80,7 +80,7 @@ insert into caraterizacao.RespostaAluno (FK_Aluno, AnoLectivo, TipoEnsino, FK_Qu
     lateral (values
       ('Saúde', case when a % 4 = 0 then 'Sim' else 'Não' end), ('Problemas de Saúde', case when a % 4 = 0 then 'Asma' end),
       ('SaudeProblemas', case when a % 4 = 0 then 'Asma' end), ('Medicação', case when a % 5 = 0 then 'Sim' else 'Não' end),
-      ('SaudeMedicacao', case when a % 5 = 0 then 'Sim' else 'Não' end),
+      ('SaudeMedicacao', case when a % 5 = 0 then 'Ventilan' end),
       ('PLNM', case when a in (103, 203) then 'Não' else 'Sim' end), ('AlunoPortugues', case when a in (103, 203) then 'Ucraniano' else '' end),
       ('Agregado', (array['Pai e mãe', 'Mãe', 'Pai, mãe e irmãos'])[1 + a % 3]),
       ('Aprendizagem', (array['Em grupo', 'Sozinho'])[1 + a % 2]),

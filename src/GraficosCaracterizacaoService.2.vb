@@ -57,12 +57,10 @@ Partial Public Class GraficosCaracterizacaoService
 
                 If (NAlunosNeg = 0) Then Continue For
 
-                ' The divisor is the number of students with an entry, not the whole class. For
-                ' example, 3 students out of 20 entries gives 15.0.
-                Dim Percentagem As Double = Math.Round(CDbl((NAlunosNeg * 100)) / CDbl(dNegativas.Count), 1)
+                ' The divisor is the whole class. For example, 3 students out of 20 gives 15.0.
+                Dim Percentagem As Double = Math.Round(CDbl((NAlunosNeg * 100)) / CDbl(Me.alunos.Count), 1)
 
-                ' Adding the students with no entry to the zero row can push it past the number of
-                ' entries, so the value is capped at 100.
+                ' The value is capped at 100.
                 If (Percentagem > 100) Then
                     Percentagem = 100
                 End If
@@ -174,9 +172,10 @@ Partial Public Class GraficosCaracterizacaoService
         grafico.Circular = False
         grafico.Titulo = titulo
 
-        ' Every count from 0 to the highest gets a row, even when no student has it. Students with
-        ' no entry in the dictionary are not counted in the zero row.
-        For NumRetencoes As Int32 = 0 To drestencoes.Values.Max()
+        ' Every count from 0 to the highest gets a row, even when no student has it; with no
+        ' entry at all only the zero row. Students with no entry in the dictionary are not counted
+        ' in the zero row.
+        For NumRetencoes As Int32 = 0 To drestencoes.Values.DefaultIfEmpty().Max()
             Dim AlunoRet = drestencoes.Where(Function(x) x.Value = NumRetencoes).Count
 
             Dim percentagemRetencoes = Math.Round(CDbl((AlunoRet * 100)) / CDbl(Me.alunos.Count), 1)

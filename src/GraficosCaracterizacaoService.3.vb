@@ -227,9 +227,9 @@ Partial Public Class GraficosCaracterizacaoService
         For Each kvp In dStep
             Dim iiMin = kvp.Key
             Dim iiMax = kvp.Value
-            ' Both ends are tested inclusively, so an age equal to a shared boundary is
-            ' counted in both adjacent ranges.
-            Dim qtd = lIdades.Count(Function(w) w >= iiMin AndAlso w <= iiMax)
+            ' Ranges exclude their end, so an age equal to a shared boundary is counted once,
+            ' in the range it starts.
+            Dim qtd = lIdades.Count(Function(w) w >= iiMin AndAlso w < iiMax)
             ' Divides by all students, not only those with an age, so with missing ages the
             ' percentages total less than 100.
             Dim perc = Math.Round((qtd * 100) / alunos.Count, 1)

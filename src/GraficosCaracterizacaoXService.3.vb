@@ -106,7 +106,7 @@ Partial Public Class GraficosCaracterizacaoXService
         gt.Circular = True
         gt.Titulo = titulo
 
-        For numNegativas As Integer = 0 To dic.Values.Max
+        For numNegativas As Integer = 0 To dic.Values.DefaultIfEmpty().Max
             Dim numAlunos As Integer = dic.Where(Function(dd) dd.Value.Equals(numNegativas)).Count
             If numNegativas = 0 Then
                 Dim num = _lAlunosFinal.Count - dic.Count
@@ -115,7 +115,7 @@ Partial Public Class GraficosCaracterizacaoXService
             ' Counts that no student has get no row, so the table can skip values. This differs
             ' from the retention count chart.
             If numAlunos = 0 Then Continue For
-            Dim perc As Double = Math.Round((numAlunos * 100) / dic.Count, 1)
+            Dim perc As Double = Math.Round((numAlunos * 100) / _lAlunosFinal.Count, 1)
             gt.DSTabela.Add(New GraficosCaracterizacaoXService.GraficoETabela.ItemTabela() With {.Designacao = numNegativas, .Valor = numAlunos, .Percentagem = perc})
         Next
 
@@ -188,7 +188,7 @@ Partial Public Class GraficosCaracterizacaoXService
         gt.Circular = False
         gt.Titulo = titulo
 
-        For numRetencoes As Integer = 0 To dic.Values.Max
+        For numRetencoes As Integer = 0 To dic.Values.DefaultIfEmpty().Max
             Dim numAlunos As Integer = dic.Where(Function(dd) dd.Value.Equals(numRetencoes)).Count
             Dim perc As Double = Math.Round((numAlunos * 100) / _lAlunosFinal.Count, 1)
             Dim designacao As String = numRetencoes.ToString()

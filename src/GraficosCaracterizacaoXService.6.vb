@@ -151,6 +151,7 @@ Partial Public Class GraficosCaracterizacaoXService
     Private Function GetAlunosMatriculadosAPLNM() As List(Of Integer)
 
         Dim dt As DataTable
+        Dim lAlunosPLNM As New List(Of Integer)
 
         '-- alunos LO com aplnm
 
@@ -162,9 +163,8 @@ Partial Public Class GraficosCaracterizacaoXService
             ' the regular students in the list.
             dt = SQL.Q(BdItem.Inovar, "select          FK_Aluno from M_Matricula inner join M_LinhaMatricula on PK_Matricula = FK_Matricula       inner join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno       inner join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular      inner join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular       inner join  M_Turma on M_Matricula.FK_Turma = PK_Turma      inner join  C_Disciplina on C_MatrizCurricular.FK_Disciplina = PK_Disciplina  where NomeExtenso like 'Português Língua Não Materna' and FK_SituacaoDaMatricula <> 5  and PK_Matricula in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.Inovar).Select(Function(x) x.PK_Matricula)) & ") ")
 
-            ' Returns here, so the vocational query runs only when no regular student is in the
-            ' list.
-            Return dt.Distinct("FK_Aluno")
+            ' Kept, so the vocational students are added to the regular ones below.
+            lAlunosPLNM.AddRange(dt.Distinct("FK_Aluno"))
 
         End If
 
@@ -178,13 +178,13 @@ Partial Public Class GraficosCaracterizacaoXService
             ' the class from the curricular offering.
             dt = SQL.Q(BdItem.InovarProfissional, "select          FK_Aluno from M_Matricula inner join M_LinhaMatricula on PK_Matricula = FK_Matricula       inner join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno       inner join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular      inner join C_DistribuicaoCurricular on FK_DistribuicaoCurricular = PK_DistribuicaoCurricular     inner join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular       inner join  M_Turma on M_OfertaCurricular.FK_Turma = PK_Turma      inner join  C_Disciplina on C_MatrizCurricular.FK_Disciplina = PK_Disciplina  where NomeExtenso like 'Português Língua Não Materna' and FK_SituacaoMatricula <> 5  and PK_Matricula in (" & String.Join(", ", alunos.FindAll(Function(x) x.App = AppItem.InovarProfissional).Select(Function(x) x.PK_Matricula)) & ") ")
 
-            Return dt.Distinct("FK_Aluno")
+            lAlunosPLNM.AddRange(dt.Distinct("FK_Aluno"))
 
         End If
 
         '-- sem alunos
 
-        Return New List(Of Integer)
+        Return lAlunosPLNM
 
 
     End Function
@@ -195,6 +195,9 @@ Partial Public Class GraficosCaracterizacaoXService
     End Function
 
     Private Function GetAnosRetencoes() As Dictionary(Of Integer, List(Of Integer))
+        ' With no regular student the IN lists below would be empty, so every student gets an
+        ' empty list at once.
+        If Not alunos.Any(Function(x) x.App = AppItem.Inovar) Then Return alunos.Select(Function(x) x.PK_IdentAluno).Distinct.ToDictionary(Function(id) id, Function(id) New List(Of Integer))
         ' Enrolments and the school history are merged by UNION, so a student, level and year
         ' found in both counts once. A level seen more than once is a repeated year, and Total is
         ' the number of repeats.

@@ -135,7 +135,7 @@ Partial Public Class GraficosCaracterizacaoService
                         GraficoGenerico(respQ1, respQ, "Tens problemas de saúde?", True)
 
                     Case "Medicação"
-                        Dim respQ2 = cr.SelectMany(Function(i) i.Respostas.Where(Function(j) j.Key = "Medicação")).Select(Function(jj) jj.Value).ToList()
+                        Dim respQ2 = cr.SelectMany(Function(i) i.Respostas.Where(Function(j) j.Key = "SaudeMedicacao")).Select(Function(jj) jj.Value).ToList()
                         GraficoGenerico(respQ1, respQ2, "Tomas alguma medicação habitualmente?", True)
 
 

@@ -18,6 +18,19 @@ Public Class GraficosCaracterizacaoXServiceTests
         Assert.True(rpt.ModoComVariasTurmas)
         Assert.Equal("7.º A, 10.º P", rpt.Cabecalho.NomeTurma)
         Assert.Equal({"Raparigas 11 68.8", "Rapazes 5 31.2"}, Linhas(rpt, "Género"))
+        ' The enrolments in the subject come from both schools.
+        Assert.Equal({"Matriculado PLNM 2", "Não matriculado PLNM 14"}, Grafico(rpt, "Português é a língua materna?"))
+        ' Out of all sixteen students, those without grades in the zero row.
+        Assert.Equal({"0 14 87.5", "1 1 6.2", "2 1 6.2"}, Linhas(rpt, "Nº de negativas no ano anterior"))
+    End Sub
+
+    <Fact>
+    Public Sub SoTurmasDoProfissionalNaoTemPercursoDoRegular()
+        Preparar()
+        Dim rpt = New GraficosCaracterizacaoXService(New Dictionary(Of Integer, AppItem) From {{12, AppItem.InovarProfissional}}, "T").GenerateRptIsolado("2030/2031", "EB206", "10.º P")
+        Assert.Equal({"0 4 100"}, Linhas(rpt, "Nº de negativas no ano anterior"))
+        Assert.Equal({"0 0 0"}, Linhas(rpt, "Nº de retenções"))
+        Assert.Empty(Tabela(rpt, "Ano de escolaridade das retenções").LinhasDaTabela)
     End Sub
 
     <Fact>
