@@ -50,7 +50,7 @@ Partial Public Class GraficosCaracterizacaoService
 
 
         ' This key is written only after every row has been added.
-        dGraficos("34") = ge
+        dGraficos(GraphType.Mae_Nacionalidade) = ge
     End Sub
 
     Private Sub Mae_Form_Academica(titulo As String)
@@ -83,7 +83,7 @@ Partial Public Class GraficosCaracterizacaoService
         Next
 
 
-        dGraficos("35") = ge
+        dGraficos(GraphType.Mae_Form_Academica) = ge
     End Sub
 
     Private Sub Mae_Sit_Emprego(titulo As String)
@@ -116,7 +116,7 @@ Partial Public Class GraficosCaracterizacaoService
         Next
 
 
-        dGraficos("36") = ge
+        dGraficos(GraphType.Mae_Sit_Emprego) = ge
     End Sub
 
 #End Region
@@ -193,7 +193,7 @@ Partial Public Class GraficosCaracterizacaoService
                 })
         Next
 
-        dGraficos("37") = ge
+        dGraficos(GraphType.Mae_Idade) = ge
     End Sub
 #End Region
 
@@ -230,7 +230,7 @@ Partial Public Class GraficosCaracterizacaoService
                 })
         Next
 
-        dGraficos("38") = ge
+        dGraficos(GraphType.EE_Parentesco) = ge
     End Sub
 
     Private Sub EE_Nacionalidade(titulo As String)
@@ -263,7 +263,7 @@ Partial Public Class GraficosCaracterizacaoService
                 })
         Next
 
-        dGraficos("39") = ge
+        dGraficos(GraphType.EE_Nacionalidade) = ge
     End Sub
 
     Private Sub EE_Form_Academica(titulo As String)
@@ -295,7 +295,7 @@ Partial Public Class GraficosCaracterizacaoService
                 })
         Next
 
-        dGraficos("40") = ge
+        dGraficos(GraphType.EE_Form_Academica) = ge
     End Sub
 
     Private Sub EE_Sit_Emprego(titulo As String)
@@ -327,7 +327,7 @@ Partial Public Class GraficosCaracterizacaoService
                 })
         Next
 
-        dGraficos("41") = ge
+        dGraficos(GraphType.EE_Sit_Emprego) = ge
     End Sub
 #End Region
 

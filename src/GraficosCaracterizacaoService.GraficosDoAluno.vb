@@ -93,7 +93,7 @@ Partial Public Class GraficosCaracterizacaoService
             Next
         End If
 
-        dGraficos(10) = Grafico
+        dGraficos(GraphType.Aluno_Num_de_negativas_no_ano_anterior) = Grafico
 
     End Sub
 
@@ -157,7 +157,7 @@ Partial Public Class GraficosCaracterizacaoService
                         })
 
 
-        dGraficos(1) = Grafico
+        dGraficos(GraphType.Aluno_Retencoes_no_ano_de_escolaridade_atual) = Grafico
 
 
     End Sub
@@ -195,7 +195,7 @@ Partial Public Class GraficosCaracterizacaoService
                         })
         Next
 
-        dGraficos(2) = grafico
+        dGraficos(GraphType.Aluno_Num_de_retencoes) = grafico
 
 
     End Sub
@@ -247,7 +247,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Next
 
-        dGraficos(3) = grafico
+        dGraficos(GraphType.Aluno_Ano_de_escolaridade_das_retencoes) = grafico
 
     End Sub
 
@@ -283,7 +283,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Next
 
-        dGraficos(0) = grafico
+        dGraficos(GraphType.Aluno_Genero) = grafico
 
     End Sub
 
@@ -328,7 +328,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Next
 
-        dGraficos(4) = grafico
+        dGraficos(GraphType.Aluno_Nacionalidade) = grafico
 
     End Sub
 
@@ -387,7 +387,7 @@ Partial Public Class GraficosCaracterizacaoService
             .Valor = avg
         })
 
-        dGraficos(5) = grafico
+        dGraficos(GraphType.Aluno_Idade) = grafico
     End Sub
 
 
@@ -422,7 +422,7 @@ Partial Public Class GraficosCaracterizacaoService
                                  })
         Next
 
-        dGraficos(6) = grafico
+        dGraficos(GraphType.Aluno_ASE) = grafico
 
     End Sub
 

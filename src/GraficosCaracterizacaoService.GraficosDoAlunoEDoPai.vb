@@ -32,9 +32,9 @@ Partial Public Class GraficosCaracterizacaoService
         rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Sim", .Valor = totalSim, .Percentagem = percSim})
         rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Nao", .Valor = totalNao, .Percentagem = percNao})
 
-        ' The Integer key is implicitly converted to the String "7", and an entry already
+        ' The GraphType key is implicitly converted to the String "7", and an entry already
         ' stored under that key is replaced.
-        dGraficos((7)) = rGrafico
+        dGraficos(GraphType.Aluno_Ensino_articulado) = rGrafico
     End Sub
 
     Private Sub Aluno_NEE(titulo As String)
@@ -53,7 +53,7 @@ Partial Public Class GraficosCaracterizacaoService
         rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Sim", .Valor = totalSim, .Percentagem = percSim})
         rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Nao", .Valor = totalNao, .Percentagem = percNao})
 
-        dGraficos((8)) = rGrafico
+        dGraficos(GraphType.Aluno_NEE) = rGrafico
     End Sub
 
     Private Sub Aluno_PLNM(lRespostas As List(Of String), titulo As String)
@@ -82,7 +82,7 @@ Partial Public Class GraficosCaracterizacaoService
         Dim percNao As Double = Math.Round((RespNao * 100) / alunos.Count, 1)
         rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Sim", .Valor = RespSim, .Percentagem = percSim})
         rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Não", .Valor = RespNao, .Percentagem = percNao})
-        dGraficos((9)) = rGrafico
+        dGraficos(GraphType.Aluno_PLNM) = rGrafico
     End Sub
 
     Private Sub Aluno_Tens_computador_em_casa(titulo As String)
@@ -114,7 +114,7 @@ Partial Public Class GraficosCaracterizacaoService
         rGrafico.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = "Com internet", .SerieName = "Com internet", .Value = totalSimInter})
         rGrafico.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = "Sem internet", .SerieName = "Sem internet", .Value = totalNaoInter})
 
-        dGraficos((11)) = rGrafico
+        dGraficos(GraphType.Aluno_Tens_computador_em_casa) = rGrafico
     End Sub
 #End Region
 #Region "Pai"
@@ -137,7 +137,7 @@ Partial Public Class GraficosCaracterizacaoService
             rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = dNacionalidade.Try(Fk_PaisEncDeclMISI, Nothing), .Valor = totalC, .Percentagem = percTotal})
         Next
 
-        dGraficos((30)) = rGrafico
+        dGraficos(GraphType.Pai_Nacionalidade) = rGrafico
     End Sub
 
     Private Sub Pai_Form_Academica(titulo As String)
@@ -156,7 +156,7 @@ Partial Public Class GraficosCaracterizacaoService
             rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = dFormacao.Try(lPK_FormAcadPaiMISI_ID, Nothing), .Valor = totalC, .Percentagem = percTotal})
         Next
 
-        dGraficos((31)) = rGrafico
+        dGraficos(GraphType.Pai_Form_Academica) = rGrafico
     End Sub
 
     Private Sub Pai_Sit_Emprego(titulo As String)
@@ -175,7 +175,7 @@ Partial Public Class GraficosCaracterizacaoService
             rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = dSituacao.Try(lPK_SituaPaiEmprMISI_ID, Nothing), .Valor = totalC, .Percentagem = percTotal})
         Next
 
-        dGraficos((32)) = rGrafico
+        dGraficos(GraphType.Pai_Sit_Emprego) = rGrafico
     End Sub
 
     Private Sub Pai_Idade(titulo As String)
@@ -240,7 +240,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Next
 
-        dGraficos((33)) = rGrafico
+        dGraficos(GraphType.Pai_Idade) = rGrafico
     End Sub
 
 #End Region

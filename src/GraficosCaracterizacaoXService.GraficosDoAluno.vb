@@ -171,7 +171,7 @@ Partial Public Class GraficosCaracterizacaoXService
         gt.DSTabela.Add(New GraficosCaracterizacaoXService.GraficoETabela.ItemTabela() With {.Designacao = "Sim", .Valor = numSim, .Percentagem = percSim})
         gt.DSTabela.Add(New GraficosCaracterizacaoXService.GraficoETabela.ItemTabela() With {.Designacao = "Não", .Valor = numNao, .Percentagem = percNao})
 
-        dGraficos(1) = gt
+        dGraficos(GraphType.Aluno_Retencoes_no_ano_de_escolaridade_atual) = gt
     End Sub
 
     ''' <summary>
@@ -196,7 +196,7 @@ Partial Public Class GraficosCaracterizacaoXService
             gt.DSTabela.Add(New GraficosCaracterizacaoXService.GraficoETabela.ItemTabela() With {.Designacao = designacao, .Valor = numAlunos, .Percentagem = perc})
         Next
 
-        dGraficos(2) = gt
+        dGraficos(GraphType.Aluno_Num_de_retencoes) = gt
     End Sub
 
     ''' <summary>
@@ -234,7 +234,7 @@ Partial Public Class GraficosCaracterizacaoXService
             gt.DSTabela.Add(New GraficosCaracterizacaoXService.GraficoETabela.ItemTabela() With {.Designacao = serieName, .Valor = numAlunos, .Percentagem = perc})
         Next
 
-        dGraficos(3) = gt
+        dGraficos(GraphType.Aluno_Ano_de_escolaridade_das_retencoes) = gt
     End Sub
 
     Private Sub Aluno_Genero(titulo As String)
@@ -255,7 +255,7 @@ Partial Public Class GraficosCaracterizacaoXService
             gt.DSTabela.Add(New GraficosCaracterizacaoXService.GraficoETabela.ItemTabela() With {.Designacao = designacao, .Valor = numAlunos, .Percentagem = perc})
         Next
 
-        dGraficos(0) = gt
+        dGraficos(GraphType.Aluno_Genero) = gt
     End Sub
 
     Private Sub Aluno_Nacionalidade(titulo As String)
@@ -278,7 +278,7 @@ Partial Public Class GraficosCaracterizacaoXService
             gt.DSTabela.Add(New GraficosCaracterizacaoXService.GraficoETabela.ItemTabela() With {.Designacao = dicNomes(idNacionalidade), .Valor = numAlunos, .Percentagem = perc})
         Next
 
-        dGraficos(4) = gt
+        dGraficos(GraphType.Aluno_Nacionalidade) = gt
     End Sub
 #End Region
 

@@ -49,7 +49,7 @@ Partial Public Class GraficosCaracterizacaoXService
         graficoETabela.DSTabela.Add(New GraficosCaracterizacaoXService.GraficoETabela.ItemTabela() With {.Designacao = "Moda", .Percentagem = moda, .Valor = moda})
         graficoETabela.DSTabela.Add(New GraficosCaracterizacaoXService.GraficoETabela.ItemTabela() With {.Designacao = "Média", .Percentagem = media, .Valor = media})
 
-        dGraficos(5) = graficoETabela
+        dGraficos(GraphType.Aluno_Idade) = graficoETabela
 
 
     End Sub
@@ -87,7 +87,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Next
 
-        dGraficos(6) = graficoETabela
+        dGraficos(GraphType.Aluno_ASE) = graficoETabela
 
     End Sub
 
@@ -125,7 +125,7 @@ Partial Public Class GraficosCaracterizacaoXService
         GraficoETabela.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Sim", .Valor = Sim, .Percentagem = PercentagemSim})
         GraficoETabela.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Nao", .Valor = Nao, .Percentagem = PercentagemNao})
 
-        dGraficos(7) = GraficoETabela
+        dGraficos(GraphType.Aluno_Ensino_articulado) = GraficoETabela
 
     End Sub
 
@@ -157,7 +157,7 @@ Partial Public Class GraficosCaracterizacaoXService
         graficoETabela.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Sim", .Valor = TotalSim, .Percentagem = PercentagemSim})
         graficoETabela.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Nao", .Valor = TotalNao, .Percentagem = PercentagemNao})
 
-        dGraficos(8) = graficoETabela
+        dGraficos(GraphType.Aluno_NEE) = graficoETabela
 
 
     End Sub
@@ -195,7 +195,7 @@ Partial Public Class GraficosCaracterizacaoXService
         graficoTabela.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Não", .Valor = naoCount, .Percentagem = percentagemNao})
 
 
-        dGraficos(9) = graficoTabela
+        dGraficos(GraphType.Aluno_PLNM) = graficoTabela
 
     End Sub
 
@@ -242,7 +242,7 @@ Partial Public Class GraficosCaracterizacaoXService
         graficoETabela.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = "Com internet", .SerieName = "Com internet", .Value = numTotalComInternet})
         graficoETabela.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = "Sem internet", .SerieName = "Sem internet", .Value = numTotalSemInternet})
 
-        dGraficos(11) = graficoETabela
+        dGraficos(GraphType.Aluno_Tens_computador_em_casa) = graficoETabela
 
     End Sub
 
@@ -263,7 +263,7 @@ Partial Public Class GraficosCaracterizacaoXService
             M.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = DN.Try(gipsCode, Nothing), .SerieName = DN.Try(gipsCode, Nothing), .Value = gipsTotal})
             M.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = DN.Try(gipsCode, Nothing), .Valor = gipsTotal, .Percentagem = percentagem})
         Next
-        dGraficos(30) = M
+        dGraficos(GraphType.Pai_Nacionalidade) = M
     End Sub
 
     Private Sub Pai_Form_Academica(ByVal titulo As String)
@@ -284,7 +284,7 @@ Partial Public Class GraficosCaracterizacaoXService
             M.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = DN.Try(gipsCode, Nothing), .SerieName = DN.Try(gipsCode, Nothing), .Value = gipsTotal})
             M.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = DN.Try(gipsCode, Nothing), .Valor = gipsTotal, .Percentagem = percentagem})
         Next
-        dGraficos(31) = M
+        dGraficos(GraphType.Pai_Form_Academica) = M
     End Sub
 #End Region
 

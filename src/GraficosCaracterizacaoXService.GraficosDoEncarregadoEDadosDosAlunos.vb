@@ -59,9 +59,9 @@ Partial Public Class GraficosCaracterizacaoXService
         Next
 
 
-        ' The Integer key becomes the String "40" and replaces any chart already stored in that
+        ' The GraphType key becomes the String "40" and replaces any chart already stored in that
         ' slot.
-        dGraficos(40) = gt
+        dGraficos(GraphType.EE_Form_Academica) = gt
     End Sub
     '------------------------------------------------------
     '--------- B – Enc. Educação ------------------------
@@ -92,7 +92,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
 
         ' Stored as key "41"; any earlier chart in that slot is replaced.
-        dGraficos(41) = gt
+        dGraficos(GraphType.EE_Sit_Emprego) = gt
     End Sub
     '---------------------------------------------------
     '-------------- C – Idade ---------------------
@@ -143,7 +143,7 @@ Partial Public Class GraficosCaracterizacaoXService
             gt.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = ss, .Valor = count, .Percentagem = perc})
             gt.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = ss, .SerieName = ss, .Value = count})
         Next
-        dGraficos(42) = gt
+        dGraficos(GraphType.EE_Idade) = gt
     End Sub
 #End Region
 

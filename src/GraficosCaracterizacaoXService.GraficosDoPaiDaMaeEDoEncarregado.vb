@@ -30,7 +30,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Next
 
-        dGraficos(32) = oGrafico
+        dGraficos(GraphType.Pai_Sit_Emprego) = oGrafico
 
     End Sub
     ''' <summary>
@@ -92,7 +92,7 @@ label1:
 
         Next
 
-        dGraficos(33) = oGrafico
+        dGraficos(GraphType.Pai_Idade) = oGrafico
 
     End Sub
 #End Region
@@ -122,7 +122,7 @@ label1:
 
         Next
 
-        dGraficos(34) = oGrafico
+        dGraficos(GraphType.Mae_Nacionalidade) = oGrafico
 
     End Sub
     Private Sub Mae_Form_Academica(titulo As String)
@@ -143,7 +143,7 @@ label1:
 
         Next
 
-        dGraficos(35) = oGrafico
+        dGraficos(GraphType.Mae_Form_Academica) = oGrafico
     End Sub
     Private Sub Mae_Sit_Emprego(titulo As String)
 
@@ -165,7 +165,7 @@ label1:
 
         Next
 
-        dGraficos(36) = oGrafico
+        dGraficos(GraphType.Mae_Sit_Emprego) = oGrafico
 
     End Sub
     ''' <summary>
@@ -216,7 +216,7 @@ label1:
 
         Next
 
-        dGraficos(37) = oGrafico
+        dGraficos(GraphType.Mae_Idade) = oGrafico
 
     End Sub
 #End Region
@@ -246,7 +246,7 @@ label1:
 
         Next
 
-        dGraficos(38) = oGrafico
+        dGraficos(GraphType.EE_Parentesco) = oGrafico
 
     End Sub
     Private Sub EE_Nacionalidade(titulo As String)
@@ -267,7 +267,7 @@ label1:
 
         Next
 
-        dGraficos(39) = oGrafico
+        dGraficos(GraphType.EE_Nacionalidade) = oGrafico
 
     End Sub
 #End Region
