@@ -58,7 +58,7 @@ Partial Public Class GraficosCaracterizacaoService
                 If (NAlunosNeg = 0) Then Continue For
 
                 ' The divisor is the whole class. For example, 3 students out of 20 gives 15.0.
-                Dim Percentagem As Double = Math.Round(CDbl((NAlunosNeg * 100)) / CDbl(Me.alunos.Count), 1)
+                Dim Percentagem As Double = Math.Round(NAlunosNeg * 100 / Me.alunos.Count, 1)
 
                 ' The value is capped at 100.
                 If (Percentagem > 100) Then
@@ -81,7 +81,6 @@ Partial Public Class GraficosCaracterizacaoService
                 ' A student is counted once per subject, so one student can appear under several
                 ' subjects.
                 Dim NumDisciplina = dDisciplinasComNegativas.Where(Function(k) k.Value.Any(Function(dd) dd = disGrupo)).Count
-                Dim Percentagem As Double = Math.Round(CDbl((NumDisciplina * 100)) / CDbl(dDisciplinasComNegativas.Count), 1)
 
                 Grafico.DSGrafico.Add(New GraficoETabela.ItemGrafico With {
                                      .FieldName = disGrupo,
@@ -128,8 +127,8 @@ Partial Public Class GraficosCaracterizacaoService
 
 
         ' With no students this divides 0 by 0 and gives NaN.
-        Dim PercentSim As Double = Math.Round(CDbl((RetencoesSim * 100)) / CDbl(Me.alunos.Count), 1)
-        Dim PercentNao As Double = Math.Round(CDbl((RetencoesNao * 100)) / CDbl(Me.alunos.Count), 1)
+        Dim PercentSim As Double = Math.Round(RetencoesSim * 100 / Me.alunos.Count, 1)
+        Dim PercentNao As Double = Math.Round(RetencoesNao * 100 / Me.alunos.Count, 1)
 
 
         Grafico.DSGrafico.Add(New GraficoETabela.ItemGrafico With {
@@ -178,7 +177,7 @@ Partial Public Class GraficosCaracterizacaoService
         For NumRetencoes As Int32 = 0 To drestencoes.Values.DefaultIfEmpty().Max()
             Dim AlunoRet = drestencoes.Where(Function(x) x.Value = NumRetencoes).Count
 
-            Dim percentagemRetencoes = Math.Round(CDbl((AlunoRet * 100)) / CDbl(Me.alunos.Count), 1)
+            Dim percentagemRetencoes = Math.Round(AlunoRet * 100 / Me.alunos.Count, 1)
 
             Dim NameRetencoes = NumRetencoes.ToString
 
@@ -227,7 +226,7 @@ Partial Public Class GraficosCaracterizacaoService
             ' in several grades, so the percentages can add up to more than 100.
             Dim AlunoAnoEs = dAnosEscolaridade.Where(Function(k) k.Value.Any(Function(c) c = AnoEs)).Count
 
-            Dim PercentagemAnoEs = Math.Round(CDbl((AlunoAnoEs * 100)) / CDbl(Me.alunos.Count), 1)
+            Dim PercentagemAnoEs = Math.Round(AlunoAnoEs * 100 / Me.alunos.Count, 1)
 
             ' Every id must exist in NomeAnoEscolar, otherwise this lookup throws
             ' KeyNotFoundException.
@@ -262,7 +261,7 @@ Partial Public Class GraficosCaracterizacaoService
 
             Dim genero As String
             Dim NumAlunos = gender.Count
-            Dim percentagem = Math.Round(CDbl((NumAlunos * 100)) / CDbl(Me.alunos.Count), 1)
+            Dim percentagem = Math.Round(NumAlunos * 100 / Me.alunos.Count, 1)
             Dim sexo = gender.Key
 
             ' Any value other than "M", including an empty or missing one, is labelled Raparigas.
@@ -310,7 +309,7 @@ Partial Public Class GraficosCaracterizacaoService
 
             Dim NumAlunos = kNac.Count
 
-            Dim percentegem = Math.Round(CDbl((NumAlunos * 100)) / CDbl(Me.alunos.Count), 1)
+            Dim percentegem = Math.Round(NumAlunos * 100 / Me.alunos.Count, 1)
 
 
             grafico.DSGrafico.Add(New GraficoETabela.ItemGrafico With {
@@ -402,7 +401,7 @@ Partial Public Class GraficosCaracterizacaoService
         For Each ase In aases
             Dim escalao As String = ase.Key
             Dim NumAlunos = ase.Count
-            Dim percentagem = Math.Round(CDbl((NumAlunos * 100)) / CDbl(Me.alunos.Count), 1)
+            Dim percentagem = Math.Round(NumAlunos * 100 / Me.alunos.Count, 1)
 
             ' Students with no tier are grouped under a readable label instead of a blank.
             If String.IsNullOrEmpty(escalao) Then

@@ -126,16 +126,14 @@ Partial Public Class GraficosCaracterizacaoService
 
 
     Private Function GetRetencoes() As Dictionary(Of Integer, Integer)
-        Dim hash = Caracterizacao.Load.RetencoesRegularLoader.HashHistoricoGlobal(alunos.Select(Function(a) a.PK_IdentAluno))
-        Return hash
+        Return Caracterizacao.Load.RetencoesRegularLoader.HashHistoricoGlobal(alunos.Select(Function(a) a.PK_IdentAluno))
     End Function
 
     Private Function GetAnosRetencoes() As Dictionary(Of Integer, List(Of Integer))
-        Dim myBd = BdItem.Inovar
         ' Retention years are counted from current enrolments together with the past school path,
         ' both only for levels above 4. UNION removes rows with the same student, level and year,
         ' so one year found in both sources counts once.
-        Dim tRets As DataTable = Q(myBd, "select      count(FK_Nivel) - 1 Total ,      FK_Aluno ,      fk_nivel   from  " &
+        Dim tRets As DataTable = Q(BdItem.Inovar, "select      count(FK_Nivel) - 1 Total ,      FK_Aluno ,      fk_nivel   from  " &
                                          "((select       FK_Aluno ,      fk_nivel  , " & vbTab & "AnoLectivo   " &
                                          "    from M_Matricula  join M_Turma on pk_turma = fk_turma  where FK_Aluno in (" &
                                          String.Join(", ", alunos.Select(Function(x) x.PK_IdentAluno)) &
@@ -165,8 +163,7 @@ Partial Public Class GraficosCaracterizacaoService
     End Function
 
     Private Function GetRetencaoNoAno(anoLetivo As Integer) As Dictionary(Of Integer, List(Of Integer))
-        Dim hash = Caracterizacao.Load.RetencoesRegularLoader.HashHistoricoAno(alunos.Select(Function(a) a.PK_IdentAluno), anoLetivo)
-        Return hash
+        Return Caracterizacao.Load.RetencoesRegularLoader.HashHistoricoAno(alunos.Select(Function(a) a.PK_IdentAluno), anoLetivo)
     End Function
 
     Private Function GetAlunos(idTurma As Integer) As List(Of Aluno)

@@ -27,7 +27,7 @@ Partial Public Class GraficosCaracterizacaoService
 
             ' Taken before folding, so an "Outras respostas" entry added below is sorted
             ' alphabetically along with the rest.
-            Dim validaOutras As Boolean = CBool(If(Not lValsDS.Any(Function(rY) rY.SerieName.ToLower = "outras respostas") AndAlso Not item.Value.Intervalos, 1, 0))
+            Dim validaOutras As Boolean = Not lValsDS.Any(Function(rY) rY.SerieName.ToLower = "outras respostas") AndAlso Not item.Value.Intervalos
 
             If item.Value.DSGrafico.Count > nMax Then 'Retirar os sem resposta temporariamente
                 Dim dsG As List(Of GraficoETabela.ItemGrafico) = item.Value.DSGrafico
@@ -55,7 +55,7 @@ Partial Public Class GraficosCaracterizacaoService
             End If
 
             'Validações Tabela
-            Dim validaOutrasT As Boolean = CBool(If(Not lValsDT.Any(Function(rY) rY.Designacao.ToLower = "outras respostas") AndAlso Not item.Value.Intervalos, 1, 0))
+            Dim validaOutrasT As Boolean = Not lValsDT.Any(Function(rY) rY.Designacao.ToLower = "outras respostas") AndAlso Not item.Value.Intervalos
 
             If item.Value.DSTabela.Count > nMax Then
                 Dim dsT As List(Of GraficoETabela.ItemTabela) = item.Value.DSTabela
@@ -305,7 +305,6 @@ Partial Public Class GraficosCaracterizacaoService
         For Each item In lOpsGraph.GroupBy(Function(op) op)
             Dim kEY = If(String.IsNullOrEmpty(item.Key), "Sem resposta", item.Key)
             vAlores = item.Count()
-            Dim perc = Math.Round((vAlores * 100) / lOpsGraph.Count, 1)
 
 
             newGrafico.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = kEY, .SerieName = kEY, .Value = vAlores})

@@ -43,8 +43,6 @@ Partial Public Class GraficosCaracterizacaoXService
                     Dim othersMain = .DSGrafico.Take(intValue - 1).ToList
 
                     Dim others = .DSGrafico.Skip(intValue - 1).Take(.DSGrafico.Count - (intValue - 1)).ToList
-                    Dim first = others.First
-
                     Dim outrasRespostas = othersMain.FindAll(Function(x) x.SerieName = "Outras respostas")
 
                     ' A kept row that is already named "Outras respostas" is merged into the new
@@ -70,8 +68,6 @@ Partial Public Class GraficosCaracterizacaoXService
                     Dim othersMain = .DSTabela.Take(intValue - 1).ToList
 
                     Dim others = .DSTabela.Skip(intValue - 1).Take(.DSTabela.Count - (intValue - 1)).ToList
-
-                    Dim first = others.First
 
                     Dim outrasRespostas = othersMain.FindAll(Function(x) x.Designacao = "Outras respostas")
 

@@ -109,8 +109,7 @@ Partial Public Class GraficosCaracterizacaoXService
         For numNegativas As Integer = 0 To dic.Values.DefaultIfEmpty().Max
             Dim numAlunos As Integer = dic.Where(Function(dd) dd.Value.Equals(numNegativas)).Count
             If numNegativas = 0 Then
-                Dim num = _lAlunosFinal.Count - dic.Count
-                numAlunos += num
+                numAlunos += _lAlunosFinal.Count - dic.Count
             End If
             ' Counts that no student has get no row, so the table can skip values. This differs
             ' from the retention count chart.
@@ -121,8 +120,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         'PARA CADA ALUNO->LISTA NEGATIVAS (DISCIPLINAS)
         'TRANSFORMA EM SÉRIES PRETENDIDAS (DISTINTAS)
-        For Each strs In dicAlunosComNegativas.SelectMany(Function(kvp) kvp.Value).Distinct
-            Dim serieName = strs
+        For Each serieName In dicAlunosComNegativas.SelectMany(Function(kvp) kvp.Value).Distinct
             ' A student counts once in each subject they failed, so the bars can add up to more
             ' than the number of students.
             Dim numAlunos As Integer = dicAlunosComNegativas.Where(Function(dd) dd.Value.Contains(serieName)).Count

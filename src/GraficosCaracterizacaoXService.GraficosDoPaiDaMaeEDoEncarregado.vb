@@ -67,7 +67,7 @@ Partial Public Class GraficosCaracterizacaoXService
                 ' This happens when the previous band ended exactly at max. Skipping it avoids an
                 ' empty [max, max[ band: ages 18 and 19 give only [18,20[.
                 If max = lastmin Then 'corner case do intervalo repetido dos 18 aos 18)
-                    GoTo label1
+                    Continue For
                 Else
                     intervals(lastmin) = max
                 Exit For
@@ -76,7 +76,6 @@ Partial Public Class GraficosCaracterizacaoXService
                 intervals(lastmin) = CInt(posLimit)
                 lastmin = CInt(lastmin + interval)
             End If
-label1:
         Next
 
         For Each intervalo In intervals
@@ -193,7 +192,7 @@ label1:
             Dim posLimit = lastmin + interval
             If posLimit > max Then
                 If max = lastmin Then 'corner case do intervalo repetido dos 18 aos 18)
-                    GoTo label1
+                    Continue For
                 Else
                     intervals(lastmin) = max
                 Exit For
@@ -202,7 +201,6 @@ label1:
                 intervals(lastmin) = CInt(posLimit)
                 lastmin = CInt(lastmin + interval)
             End If
-label1:
         Next
 
         For Each intervalo In intervals

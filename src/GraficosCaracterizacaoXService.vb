@@ -68,23 +68,21 @@ Partial Public Class GraficosCaracterizacaoXService
                               SQL.GetConnectionString(BdItem.InovarMais),
                               SQL.GetConnectionString(BdItem.LegacyProj4))
 
-        Dim idQu = idQuestionario
-
         Dim resps As List(Of CaraterizacaoAluno) = New List(Of CaraterizacaoAluno)
 
         If alunos.Any(Function(a) a.TipoEnsino = TipoDeEnsino.Regular) Then
             ' Answers are loaded separately for each type of teaching. Both calls use the single
             ' anoLet chosen above.
-            resps.AddRange(oLoader.GetCaracterizacaoTurma(alunos.FindAll(Function(a) a.TipoEnsino = TipoDeEnsino.Regular).Select(Function(a) a.PK_IdentAluno), anoLet, TipoDeEnsino.Regular, idQu))
+            resps.AddRange(oLoader.GetCaracterizacaoTurma(alunos.FindAll(Function(a) a.TipoEnsino = TipoDeEnsino.Regular).Select(Function(a) a.PK_IdentAluno), anoLet, TipoDeEnsino.Regular, idQuestionario))
         End If
         If alunos.Any(Function(a) a.TipoEnsino = TipoDeEnsino.Profissional) Then
-            resps.AddRange(oLoader.GetCaracterizacaoTurma(alunos.FindAll(Function(a) a.TipoEnsino = TipoDeEnsino.Profissional).Select(Function(a) a.PK_IdentAluno), anoLet, TipoDeEnsino.Profissional, idQu))
+            resps.AddRange(oLoader.GetCaracterizacaoTurma(alunos.FindAll(Function(a) a.TipoEnsino = TipoDeEnsino.Profissional).Select(Function(a) a.PK_IdentAluno), anoLet, TipoDeEnsino.Profissional, idQuestionario))
         End If
 
         ' idQuestionario must match the Id of a configuration for anoLet. Otherwise FirstOrDefault
         ' yields Nothing and reading Perguntas throws. Charts are produced in Ordem order, with
         ' PerguntaId breaking ties.
-        Dim pergs = (New Caracterizacao.Config.ConfigService(anoLet)).GetConfig.FirstOrDefault(Function(r) r.Id.ToString = idQu).Perguntas.OrderBy(Function(p) p.Ordem).ThenBy(Function(p) p.PerguntaId).ToList
+        Dim pergs = (New Caracterizacao.Config.ConfigService(anoLet)).GetConfig.FirstOrDefault(Function(r) r.Id = idQuestionario).Perguntas.OrderBy(Function(p) p.Ordem).ThenBy(Function(p) p.PerguntaId).ToList
 
         For Each pergunta As Pergunta In pergs
             If Not pergunta.Ativo Then
