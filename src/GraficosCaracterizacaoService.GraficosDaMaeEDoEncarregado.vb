@@ -134,13 +134,13 @@ Partial Public Class GraficosCaracterizacaoService
 
         ' Students without an age are left out of the ranges but still count in the percentage
         ' divisor, so the rows can sum to less than 100.
-        Dim Idades As List(Of Aluno) = alunos.FindAll(Function(x) x.Idade.HasValue)
+        Dim alunosComIdade As List(Of Aluno) = alunos.FindAll(Function(x) x.Idade.HasValue)
 
-        Dim idadesVal = (From aluno In Idades Select CType(aluno.Idade, Integer))
+        Dim idadesVal = (From aluno In alunosComIdade Select CType(aluno.Idade, Integer))
 
         Dim min As Integer
         Dim max As Double
-        Dim step_pre_table As Double
+        Dim increment As Double
         Dim rangeList = New Dictionary(Of Integer, Integer)
 
         ' With no known ages nothing is stored under "37".
@@ -150,16 +150,16 @@ Partial Public Class GraficosCaracterizacaoService
         ' inside the last range.
         max = idadesVal.Max() + 1
         ' For ages 6 to 14: min 6, max 15, ceiling(9/10) = 1, raised to 2 below.
-        step_pre_table = Math.Ceiling((max - min) / 10D)
+        increment = Math.Ceiling((max - min) / 10D)
 
-        If step_pre_table < 2 Then step_pre_table = 2
+        If increment < 2 Then increment = 2
 
         Dim valor As Integer = min
         Dim nextV As Double
         ' For ages 6 to 14 this gives [6,8[ [8,10[ [10,12[ [12,14[ [14,15[. The last range is cut
         ' short at max.
         For i = 1 To 10
-            nextV = valor + step_pre_table
+            nextV = valor + increment
             If nextV > max Then
                 ' When the previous range ended exactly at max, this skips adding an empty [max,
                 ' max[ range. The loop then runs out without changes.
@@ -170,7 +170,7 @@ Partial Public Class GraficosCaracterizacaoService
             ' The step is a whole number after Ceiling, so the Integer keys and values lose
             ' nothing.
             rangeList(valor) = nextV
-            valor = valor + step_pre_table
+            valor = valor + increment
         Next
 
         For Each range As KeyValuePair(Of Integer, Integer) In rangeList

@@ -102,13 +102,13 @@ Partial Public Class GraficosCaracterizacaoService
 
         Dim alunoSim = grupoSimNao.FirstOrDefault(Function(w) (w.Key))
         Dim alunoNao = grupoSimNao.FirstOrDefault(Function(w) (Not w.Key))
-        Dim totSimCass = If(alunoSim Is Nothing, 0, alunoSim.Count)
-        Dim totNaoCass = If(alunoNao Is Nothing, 0, alunoNao.Count)
+        Dim totalSimCasa = If(alunoSim Is Nothing, 0, alunoSim.Count)
+        Dim totalNaoCasa = If(alunoNao Is Nothing, 0, alunoNao.Count)
 
-        Dim percSimCasa As Double = Math.Round((totSimCass * 100) / alunos.Count, 1)
-        Dim percNaoCasa As Double = Math.Round((totNaoCass * 100) / alunos.Count, 1)
-        rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Sim", .Valor = totSimCass, .Percentagem = percSimCasa})
-        rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Nao", .Valor = totNaoCass, .Percentagem = percNaoCasa})
+        Dim percSimCasa As Double = Math.Round((totalSimCasa * 100) / alunos.Count, 1)
+        Dim percNaoCasa As Double = Math.Round((totalNaoCasa * 100) / alunos.Count, 1)
+        rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Sim", .Valor = totalSimCasa, .Percentagem = percSimCasa})
+        rGrafico.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = "Nao", .Valor = totalNaoCasa, .Percentagem = percNaoCasa})
 
         ' The chart shows internet access while the table above shows computer access.
         rGrafico.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = "Com internet", .SerieName = "Com internet", .Value = totalSimInter})
@@ -197,9 +197,9 @@ Partial Public Class GraficosCaracterizacaoService
         ' Width is a tenth of the span rounded up, never below 2, which caps the ranges at
         ' ten. Ages 30 to 45 give iMin 30, iMax 46 and step ceiling(1.6) = 2, so the ranges
         ' run 30–32, 32–34 … 44–46, eight in all.
-        Dim step_1 As Double = Math.Ceiling((iMax - iMin) / 10)
-        If (step_1 < 2) Then
-            step_1 = 2
+        Dim increment As Double = Math.Ceiling((iMax - iMin) / 10)
+        If (increment < 2) Then
+            increment = 2
         End If
 
         Dim dStep As New Dictionary(Of Integer, Integer)
@@ -210,7 +210,7 @@ Partial Public Class GraficosCaracterizacaoService
         ' remaining passes do nothing.
         Dim j = iMin
         For i = 1 To 10
-            Dim el = j + step_1
+            Dim el = j + increment
             If el > iMax Then
                 If iMax = j Then
                     Continue For
@@ -221,7 +221,7 @@ Partial Public Class GraficosCaracterizacaoService
 
             End If
             dStep(j) = el
-            j = j + step_1
+            j = j + increment
         Next
 
         For Each kvp In dStep

@@ -18,14 +18,14 @@ Partial Public Class GraficosCaracterizacaoService
         Dim prop As New GraficoETabela
         prop.Titulo = titulo
 
-        Dim sex = From turma In alunos Select turma.EE_Idade
+        Dim idades = From aluno In alunos Select aluno.EE_Idade
 
         ' Min and Max throw on an empty sequence, so nothing is added when there are no students.
-        If Not sex.Any() Then Exit Sub
+        If Not idades.Any() Then Exit Sub
 
-        Dim min As Integer = sex.Min()
+        Dim min As Integer = idades.Min()
         ' One is added so that the oldest age falls inside the last half-open range.
-        Dim max As Integer = sex.Max() + 1
+        Dim max As Integer = idades.Max() + 1
 
         ' For ages 30 to 55, max is 56, (56 - 30) / 10 = 2.6, so the step is 3. That gives [30,
         ' 33[ up to [51, 54[ and a last range [54, 56[.
@@ -56,7 +56,7 @@ Partial Public Class GraficosCaracterizacaoService
         Next
 
         For Each fieldName In dictionary
-            Dim count = sex.Count(Function(i) (i >= fieldName.Key) And (i < fieldName.Value))
+            Dim count = idades.Count(Function(i) (i >= fieldName.Key) And (i < fieldName.Value))
 
             Dim newName = "[" & fieldName.Key & ", " & fieldName.Value & "["
 

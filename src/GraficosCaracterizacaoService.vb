@@ -229,14 +229,14 @@ Partial Public Class GraficosCaracterizacaoService
         End If
 
         For Each item In sorted
-            Dim kEY = If(String.IsNullOrEmpty(item.Key), "Sem resposta", item.Key)
-            Dim vAL = item.Count()
+            Dim key = If(String.IsNullOrEmpty(item.Key), "Sem resposta", item.Key)
+            Dim count = item.Count()
             ' VB "/" divides as Double. For example, 7 of 23 gives 30.4. The divisor is the count
             ' after padding and deserialization, not the number of students.
-            Dim perc = Math.Round((vAL * 100) / lOps.Count, 1)
+            Dim perc = Math.Round((count * 100) / lOps.Count, 1)
 
-            newGrafico.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = kEY, .SerieName = kEY, .Value = vAL})
-            newGrafico.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = kEY, .Valor = vAL, .Percentagem = perc})
+            newGrafico.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = key, .SerieName = key, .Value = count})
+            newGrafico.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = key, .Valor = count, .Percentagem = perc})
 
         Next
 
@@ -293,21 +293,20 @@ Partial Public Class GraficosCaracterizacaoService
 
         ' The table is ordered by answer text.
         For Each item In lOpsTable.GroupBy(Function(op) op).OrderBy(Function(op) op.Key)
-            Dim kEY = If(String.IsNullOrEmpty(item.Key), "Sem resposta", item.Key)
-            Dim vAL = item.Count()
-            Dim perc = Math.Round((vAL * 100) / lOpsTable.Count, 1)
+            Dim key = If(String.IsNullOrEmpty(item.Key), "Sem resposta", item.Key)
+            Dim count = item.Count()
+            Dim perc = Math.Round((count * 100) / lOpsTable.Count, 1)
 
-            newGrafico.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = kEY, .Valor = vAL, .Percentagem = perc})
+            newGrafico.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = key, .Valor = count, .Percentagem = perc})
         Next
 
-        Dim vAlores As Integer
         ' The chart keeps first-appearance order; ManageOutros reorders it later.
         For Each item In lOpsGraph.GroupBy(Function(op) op)
-            Dim kEY = If(String.IsNullOrEmpty(item.Key), "Sem resposta", item.Key)
-            vAlores = item.Count()
+            Dim key = If(String.IsNullOrEmpty(item.Key), "Sem resposta", item.Key)
+            Dim count = item.Count()
 
 
-            newGrafico.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = kEY, .SerieName = kEY, .Value = vAlores})
+            newGrafico.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = key, .SerieName = key, .Value = count})
         Next
 
         dGraficos(titulo) = newGrafico

@@ -17,7 +17,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
             ' Maximum number of rows a chart or table may show before the tail is pooled: 12 for
             ' pie charts, 10 for bar charts.
-            Dim intValue As Integer = If(kvp.Value.Circular, 12, 10)
+            Dim nMax As Integer = If(kvp.Value.Circular, 12, 10)
 
             With kvp.Value
 
@@ -35,14 +35,14 @@ Partial Public Class GraficosCaracterizacaoXService
                 ' "Outras respostas" still stops the alphabetical sort.
                 Dim ordenaGrafico = Not (mainDs.Any(Function(x) x.SerieName = "Sem resposta") OrElse .Intervalo)
 
-                If .DSGrafico.Count > intValue Then
+                If .DSGrafico.Count > nMax Then
 
                     ' Keep cap - 1 rows so that the pooled row brings the total to the cap. For
                     ' example, 15 answers on a pie chart become 11 rows plus "Outras respostas",
                     ' which makes 12.
-                    Dim othersMain = .DSGrafico.Take(intValue - 1).ToList
+                    Dim othersMain = .DSGrafico.Take(nMax - 1).ToList
 
-                    Dim others = .DSGrafico.Skip(intValue - 1).Take(.DSGrafico.Count - (intValue - 1)).ToList
+                    Dim others = .DSGrafico.Skip(nMax - 1).Take(.DSGrafico.Count - (nMax - 1)).ToList
                     Dim outrasRespostas = othersMain.FindAll(Function(x) x.SerieName = "Outras respostas")
 
                     ' A kept row that is already named "Outras respostas" is merged into the new
@@ -63,11 +63,11 @@ Partial Public Class GraficosCaracterizacaoXService
                 ' As above, the decision uses the table rows as they were before pooling.
                 Dim ordenaTabela = Not (mainTAB.Any(Function(x) x.Designacao = "Sem resposta") OrElse .Intervalo)
 
-                If .DSTabela.Count > intValue Then
+                If .DSTabela.Count > nMax Then
 
-                    Dim othersMain = .DSTabela.Take(intValue - 1).ToList
+                    Dim othersMain = .DSTabela.Take(nMax - 1).ToList
 
-                    Dim others = .DSTabela.Skip(intValue - 1).Take(.DSTabela.Count - (intValue - 1)).ToList
+                    Dim others = .DSTabela.Skip(nMax - 1).Take(.DSTabela.Count - (nMax - 1)).ToList
 
                     Dim outrasRespostas = othersMain.FindAll(Function(x) x.Designacao = "Outras respostas")
 
@@ -230,7 +230,7 @@ Partial Public Class GraficosCaracterizacaoXService
             Dim intervals As New List(Of Tuple(Of Integer, Integer))
             Dim list As New List(Of String)
 
-            Dim iMult = 0
+            Dim errosNaoCorrigidos = 0
 
             For Each op In lOps
                 If Utils.EJson(op) Then
@@ -244,7 +244,7 @@ Partial Public Class GraficosCaracterizacaoXService
                 Else
                     ' Entries that are not JSON, including the padding and any plain text, are
                     ' counted here and re-added as blanks.
-                    iMult += 1
+                    errosNaoCorrigidos += 1
                 End If
             Next
 
@@ -255,7 +255,7 @@ Partial Public Class GraficosCaracterizacaoXService
                 lOps = list
             End If
 
-            For i = 1 To iMult
+            For i = 1 To errosNaoCorrigidos
                 lOps.Add("")
             Next
 

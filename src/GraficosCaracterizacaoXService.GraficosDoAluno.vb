@@ -23,12 +23,11 @@ Partial Public Class GraficosCaracterizacaoXService
     ''' </summary>
     Private Sub GraficoGenerico(lOpsTable As List(Of String), lOpsGraph As List(Of String), titulo As String, circular As Boolean)
 
-        ' Despite its name, somenteVazio is True when either list has entries. Leaving only when
-        ' both are empty stores no chart for that title.
-        Dim somenteVazio As Boolean = lOpsTable.Any() OrElse lOpsGraph.Any()
+        ' Leaving only when both lists are empty stores no chart for that title.
+        Dim temRespostas As Boolean = lOpsTable.Any() OrElse lOpsGraph.Any()
         'Pode acontecer lOps não ter a mesma quantidade de alunos mas não por culpa dos solvers, devido à passagem entre ambientes onde o importador
         'ignorou essa turma porque não existiu correctamente do lado do importador (aqui não podemos validar duplicidades de turma).
-        If Not somenteVazio Then
+        If Not temRespostas Then
             Exit Sub
         End If
 

@@ -164,20 +164,19 @@ Partial Public Class GraficosCaracterizacaoXService
 
     Private Sub Aluno_PLNM(ByVal lRespostas As List(Of String), ByVal titulo As String)
 
-        ' This local list shadows the field. Me.alunos is still the whole class, and this list
-        ' holds only the students enrolled in PLNM.
-        Dim alunos As List(Of Integer) = GetAlunosMatriculadosAPLNM()
+        ' Me.alunos is the whole class, and this list holds only the students enrolled in PLNM.
+        Dim alunosPLNM As List(Of Integer) = GetAlunosMatriculadosAPLNM()
 
 
         Dim graficoTabela As New GraficoETabela()
         graficoTabela.Circular = True
         graficoTabela.Titulo = titulo
 
-        Dim totalAlunos = alunos.Count
+        Dim totalAlunos = alunosPLNM.Count
         graficoTabela.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.SerieName = "Matriculado PLNM", .FieldName = "Matriculado PLNM", .Value = totalAlunos})
 
         ' Not enrolled = class size minus enrolled students.
-        Dim totalAlunosN = Me.alunos.Count - alunos.Count
+        Dim totalAlunosN = Me.alunos.Count - alunosPLNM.Count
         graficoTabela.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.SerieName = "Não matriculado PLNM", .FieldName = "Não matriculado PLNM", .Value = totalAlunosN})
 
 
@@ -256,12 +255,12 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim DN As Dictionary(Of Integer, String) = New Nacionalidade_MisiCollection().Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, Comparison.In, Nacionalidade).Load().ToDictionary(Of Integer, String)(Function(t) t.Pk_NacionalidadeMISI, Function(t) t.Designacao)
 
         ' One slice and one row per code. Each percentage is taken over the whole class.
-        For Each gips In From a In alunos Group By a.NACIONALIDADEP_FK Into Group
-            Dim gipsCode = gips.NACIONALIDADEP_FK
-            Dim gipsTotal = gips.Group.Count
-            Dim percentagem As Double = Math.Round((gipsTotal * 100) / alunos.Count, 1)
-            M.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = DN.Try(gipsCode, Nothing), .SerieName = DN.Try(gipsCode, Nothing), .Value = gipsTotal})
-            M.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = DN.Try(gipsCode, Nothing), .Valor = gipsTotal, .Percentagem = percentagem})
+        For Each grupo In From a In alunos Group By a.NACIONALIDADEP_FK Into Group
+            Dim codigo = grupo.NACIONALIDADEP_FK
+            Dim total = grupo.Group.Count
+            Dim percentagem As Double = Math.Round((total * 100) / alunos.Count, 1)
+            M.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = DN.Try(codigo, Nothing), .SerieName = DN.Try(codigo, Nothing), .Value = total})
+            M.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = DN.Try(codigo, Nothing), .Valor = total, .Percentagem = percentagem})
         Next
         dGraficos(GraphType.Pai_Nacionalidade) = M
     End Sub
@@ -277,12 +276,12 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim DN As Dictionary(Of Integer, String) = New FormacaoAcademica_MisiCollection().Where(FormacaoAcademica_Misi.Columns.Pk_FormacaoAcademicaMISI, Comparison.In, Formacao_Academica).Load().ToDictionary(Of Integer, String)(Function(t) t.Pk_FormacaoAcademicaMISI, Function(t) t.Designacao)
 
         ' One slice and one row per education code. Each percentage is taken over the whole class.
-        For Each gips In From a In alunos Group By a.FORMACAOP_FK Into Group
-            Dim gipsCode = gips.FORMACAOP_FK
-            Dim gipsTotal = gips.Group.Count
-            Dim percentagem As Double = Math.Round((gipsTotal * 100) / alunos.Count, 1)
-            M.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = DN.Try(gipsCode, Nothing), .SerieName = DN.Try(gipsCode, Nothing), .Value = gipsTotal})
-            M.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = DN.Try(gipsCode, Nothing), .Valor = gipsTotal, .Percentagem = percentagem})
+        For Each grupo In From a In alunos Group By a.FORMACAOP_FK Into Group
+            Dim codigo = grupo.FORMACAOP_FK
+            Dim total = grupo.Group.Count
+            Dim percentagem As Double = Math.Round((total * 100) / alunos.Count, 1)
+            M.DSGrafico.Add(New GraficoETabela.ItemGrafico() With {.FieldName = DN.Try(codigo, Nothing), .SerieName = DN.Try(codigo, Nothing), .Value = total})
+            M.DSTabela.Add(New GraficoETabela.ItemTabela() With {.Designacao = DN.Try(codigo, Nothing), .Valor = total, .Percentagem = percentagem})
         Next
         dGraficos(GraphType.Pai_Form_Academica) = M
     End Sub

@@ -44,8 +44,8 @@ Partial Public Class GraficosCaracterizacaoXService
 
         ' One slice and one table row per id, with counts summing to alunos.Count.
         For Each grupo In alunos.GroupBy(Function(x) x.FK_FormacaoProfissional)
-            Dim idsitemprego As Integer
-            idsitemprego = grupo.Key
+            Dim idFormacao As Integer
+            idFormacao = grupo.Key
 
             Dim numAl As Integer
             numAl = grupo.Count
@@ -53,8 +53,8 @@ Partial Public Class GraficosCaracterizacaoXService
             ' VB "/" divides in floating point, so 1 of 3 students gives 33.3. Math.Round rounds
             ' halves to the even digit.
             Dim perc As Double = Math.Round(numAl * 100 / alunos.Count, 1)
-            gt.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = dDsFa.Try(idsitemprego), .SerieName = dDsFa.Try(idsitemprego), .Value = numAl})
-            gt.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = dDsFa.Try(idsitemprego), .Valor = numAl, .Percentagem = perc})
+            gt.DSGrafico.Add(New GraficoETabela.ItemGrafico With {.FieldName = dDsFa.Try(idFormacao), .SerieName = dDsFa.Try(idFormacao), .Value = numAl})
+            gt.DSTabela.Add(New GraficoETabela.ItemTabela With {.Designacao = dDsFa.Try(idFormacao), .Valor = numAl, .Percentagem = perc})
 
         Next
 

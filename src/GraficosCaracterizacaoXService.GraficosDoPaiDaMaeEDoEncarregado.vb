@@ -233,7 +233,7 @@ Partial Public Class GraficosCaracterizacaoXService
 
         Dim desigs = (New Parentesco_MisiCollection).Where(Parentesco_Misi.Columns.Id, SubSonic.Comparison.In, cods).Load.ToDictionary(Function(ot) ot.Id, Function(ot) ot.Designacao)
 
-        For Each grp In alunos.GroupBy(Function(as1) as1.EE_GrauParentescoId)
+        For Each grp In alunos.GroupBy(Function(al) al.EE_GrauParentescoId)
 
             Dim s = desigs.Try(grp.Key, Nothing)
             Dim v = grp.Count()
@@ -254,7 +254,7 @@ Partial Public Class GraficosCaracterizacaoXService
         Dim cods As IEnumerable(Of Integer) = (From a In alunos Select a.EE_NacionalidadeId).Distinct()
 
         Dim desigs = (New Nacionalidade_MisiCollection).Where(Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI, SubSonic.Comparison.In, cods).Load.ToDictionary(Function(ot) ot.Pk_NacionalidadeMISI, Function(ot) ot.Designacao)
-        For Each grp In alunos.GroupBy(Function(as1) as1.EE_NacionalidadeId)
+        For Each grp In alunos.GroupBy(Function(al) al.EE_NacionalidadeId)
 
             Dim key = grp.Key
             Dim v = grp.Count()

@@ -97,15 +97,15 @@ Partial Public Class GraficosCaracterizacaoXService
 
             If pergunta.CreatedByUser Then
 
-                Dim bSort As Boolean = False
+                Dim usarPie As Boolean = False
 
                 If pergunta.TipoResposta = TiposResposta.MultiSelecao_MarcarCaixa Then
-                    bSort = True
+                    usarPie = True
                 End If
 
-                ' Combo answers are sorted only when there are more than 10 values.
+                ' Combo answers use a pie chart only when there are more than 10 values.
                 If (pergunta.TipoResposta = TiposResposta.MultiSelecao_DropDown OrElse pergunta.TipoResposta = TiposResposta.SelecaoSimples) AndAlso UserAnswer.Count > 10 Then
-                    bSort = True
+                    usarPie = True
                 End If
 
                 ' Text questions are charted from the configured Intervalo pairs. Each pair is
@@ -133,11 +133,11 @@ Partial Public Class GraficosCaracterizacaoXService
                         Next
                     End If
 
-                    GraficoGenerico(LinhasVals, pergunta.Legenda, bSort, True)
+                    GraficoGenerico(LinhasVals, pergunta.Legenda, usarPie, True)
                     Continue For
                 End If
 
-                GraficoGenerico(UserAnswer, pergunta.Legenda, bSort, False)
+                GraficoGenerico(UserAnswer, pergunta.Legenda, usarPie, False)
                 Continue For
             End If
 

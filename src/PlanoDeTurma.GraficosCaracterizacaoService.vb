@@ -13,14 +13,14 @@ Partial Public Class GraficosCaracterizacaoService
         myApp = app
 
 
-        Dim idade15Sep As Integer
+        Dim idAno As Integer
         Dim anoAtual As Integer
 
         If app = InovarMais.Core.Shared.AppItem.Inovar Then
             Dim t As InovarDal.DALENSINOBASICO.Turma = New InovarDal.DALENSINOBASICO.Turma(idTurma)
             anoAtual = t.AnoLectivo
 
-            idade15Sep = t.Fk_Ano
+            idAno = t.Fk_Ano
 
             alunos = GetAlunos(idTurma)
 
@@ -28,18 +28,18 @@ Partial Public Class GraficosCaracterizacaoService
         Else
             Dim t As InovarProfissionalDAL.DAL.Turma = New InovarProfissionalDAL.DAL.Turma(idTurma)
             anoAtual = t.AnoLectivo
-            idade15Sep = t.Fk_Ano
+            idAno = t.Fk_Ano
             alunos = GetAlunosPro(idTurma)
         End If
 
 
         ' These three passes run before any chart is built, so the per-student charts below
         ' can read what they set on each Aluno.
-        alunos.ForEach(Function(bb) Apply_Retencoes_Pais(bb))
-        alunos.ForEach(Function(bb) Apply_ASE(bb))
-        alunos.ForEach(Function(bb) Apply_PLNM(bb))
+        alunos.ForEach(Function(aluno) Apply_Retencoes_Pais(aluno))
+        alunos.ForEach(Function(aluno) Apply_ASE(aluno))
+        alunos.ForEach(Function(aluno) Apply_PLNM(aluno))
         ' Distinct means a student who appears twice in the list is loaded only once.
-        Dim alunosIds = alunos.Select(Function(bb) bb.PK_IdentAluno).Distinct()
+        Dim alunosIds = alunos.Select(Function(aluno) aluno.PK_IdentAluno).Distinct()
 
         Dim l As New Caracterizacao.Load.Loader(InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.Caraterizacao), InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.Core), InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.PAS), InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.InovarMais), InovarMais.Core.SQL.GetConnectionString(InovarMais.Core.Shared.BdItem.LegacyProj4))
 
@@ -176,7 +176,7 @@ Partial Public Class GraficosCaracterizacaoService
                         ' Charts that depend on the school year receive anoAtual.
                         Aluno_Num_de_negativas_no_ano_anterior(anoAtual, "Nº de negativas no ano anterior")
                     Case "Retenções no ano de escolaridade atual"
-                        Aluno_Retencoes_no_ano_de_escolaridade_atual(idade15Sep, anoAtual, "Retenções no ano de escolaridade atual")
+                        Aluno_Retencoes_no_ano_de_escolaridade_atual(idAno, anoAtual, "Retenções no ano de escolaridade atual")
                     Case "Nº de retenções"
                         Aluno_Num_de_retencoes("Nº de retenções")
                     Case "Ano de escolaridade das retenções"
