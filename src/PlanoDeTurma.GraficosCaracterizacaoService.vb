@@ -9,7 +9,7 @@ Partial Public Class GraficosCaracterizacaoService
     ''' Every chart is built here in the constructor. configQ must not be Nothing, because its
     ''' Questionario is read further down.
     ''' </summary>
-    Public Sub New(idTurma As Integer, app As Inovarmais.Core.Shared.AppItem, configQ As InovarDal.DataStructRegular.ConfigTurmaCaracterizacao)
+    Public Sub New(idTurma As Integer, app As InovarMais.Core.Shared.AppItem, configQ As InovarDal.DataStructRegular.ConfigTurmaCaracterizacao)
         myApp = app
 
 
@@ -51,7 +51,7 @@ Partial Public Class GraficosCaracterizacaoService
 
         Dim tipoEnsino As Caracterizacao.Helpers.TipoDeEnsino
         tipoEnsino = Caracterizacao.Helpers.TipoDeEnsino.Regular
-        If app = Inovarmais.Core.Shared.AppItem.InovarProfissional Then
+        If app = InovarMais.Core.Shared.AppItem.InovarProfissional Then
             tipoEnsino = Caracterizacao.Helpers.TipoDeEnsino.Profissional
         End If
 
